@@ -23,7 +23,7 @@ Public Module ErrorReport
         If Not bLoggingError Then
             bLoggingError = True
 
-            ErrorLog.Add({errNum, src, errDesc})
+            ErrorLog.Add(CStr(errNum), src, errDesc)
 
             bLoggingError = False
         End If

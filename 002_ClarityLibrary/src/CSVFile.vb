@@ -164,6 +164,7 @@ End Structure
 Public Class CSVArray
     Public Event AddLine(ByVal iLineIndex As Integer, ByVal newLine As CSVLine)
 
+    Private Const kQuoteChar As Char = CSVLine.kQuoteChar
     Public Const DEFAULT_BATCH_SIZE As Integer = 256
     Public Const MINIMUM_BATCH_SIZE As Integer = 8
     Public Const MAXIMUM_BATCH_SIZE As Integer = 32768

@@ -42,9 +42,9 @@ Public Class ComPort
         m_port.Parity = Parity.None
         m_port.StopBits = StopBits.One
         m_port.Handshake = Handshake.None
-        ' The port drops NUL bytes, and the read loops also skip any zero byte, so a zero never
-        ' appears in a returned line.
-        m_port.DiscardNull = True
+        ' The port drops NUL bytes where it can (Mono doesn't implement it), and the read loops
+        ' also skip any zero byte, so a zero never appears in a returned line.
+        Try : m_port.DiscardNull = True : Catch ex As NotImplementedException : End Try
         ' WriteLine ends each command with a lone CR.
         m_port.NewLine = vbCr
 

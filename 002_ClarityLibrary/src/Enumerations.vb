@@ -88,6 +88,7 @@ Public Enum PanelType
 	LX55HDS = 7
 	LX553DS = 8
 	LX463DS = 2
+	Invalid = 9
 End Enum
 
 Public Enum CalibrationType

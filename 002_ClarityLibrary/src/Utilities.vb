@@ -291,7 +291,7 @@ Trap: Return False
          Throw New System.ArgumentException("Character is illegal in file names.", "cToChar")
       End If
 
-      Dim sb As New Text.StringBuilder(sFileName)
+      Dim sb As New StringBuilder(sFileName)
       Dim i As Integer
 
       For i = 0 To sb.Length - 1

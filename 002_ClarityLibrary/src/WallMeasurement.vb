@@ -52,7 +52,7 @@ Public Class WallMeasurementFile
 
         sPattern = Display.Pattern2Name(color)
         For nLine = 0 To LineCount() - 1
-            line = Me.Item(nLine)
+            line = Me.LineAt(nLine)
             ' Fields are located relative to the "Yxy=" marker: the ID two fields before it, the
             ' color name one before, then Y, x and y in the next three. Lines without the marker,
             ' or with it in the first two fields, are skipped.
