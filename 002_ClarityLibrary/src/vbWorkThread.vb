@@ -48,5 +48,21 @@ Public Class vbWorkThread
 	End Sub
 
 	Private nDone, nTotal As Integer
+	Private ReadOnly work As vbWork
+
+	Public Sub New(ByVal w As vbWork)
+		work = w
+		WorkerReportsProgress = True
+		WorkerSupportsCancellation = True
+	End Sub
+	Protected Overrides Sub OnDoWork(ByVal e As DoWorkEventArgs)
+		work.DoWork(Me)
+		e.Cancel = CancellationPending
+		MyBase.OnDoWork(e)
+	End Sub
+	Protected Overrides Sub OnRunWorkerCompleted(ByVal e As RunWorkerCompletedEventArgs)
+		work.AfterWork(Me)
+		MyBase.OnRunWorkerCompleted(e)
+	End Sub
 
 End Class
