@@ -204,7 +204,7 @@ L0:
         Dim i As Integer
         Dim vals() As Integer
         Dim bRet As Boolean = False
-        sField = s_Clarity.LI_Get("CCA.VALUES(" & WhichCCA & ")?", "")
+        sField = s_Clarity.LI_Get("CCA.VALUES(" & WhichCCA & ")", "")
         If sField.StartsWith("{") Then
             ReDim vals(32)
             vals = ClarityList.Parse(sField)
@@ -670,7 +670,7 @@ L0:
     End Function
 
     Public Overrides Function MeasureCSBColors(ByVal IsRefColorMeas As Boolean, ByVal Colorlist() As ePatterns, ByVal WhichColorIndices() As Integer) As ColorSpace.FullYxySet
-        Throw New Exception("TODO: MeasureCSBColors not implemented.")
+        Return MeasureCSBColorSet(Colorlist, WhichColorIndices)
     End Function
     Public Overrides Function GetCSBFirmwareRevision() As Integer
         On Error GoTo L0
@@ -875,9 +875,9 @@ L0:
             j = 2   ' value index: will be 2 and incremented by 3 for each pass through the following loop.
             For i = 0 To nBulkValues - 1
                 If sCurValues(i) <> fieldsAndValues(j) Then
-                    ' Field and target are joined as "FIELD(TARGET)", which gives "FIELD()" when
+                    ' Field and target are joined as "FIELD(TARGET)", or the plain field name when
                     ' the target is empty. Only mismatched values are re-sent.
-                    Dim sField As String = sFieldsToGet(i * 2) & "(" & sFieldsToGet(i * 2 + 1) & ")"
+                    Dim sField As String = sFieldsToGet(i * 2) & IIf(sFieldsToGet(i * 2 + 1) = "", "", "(" & sFieldsToGet(i * 2 + 1) & ")")
                     Dim sValue As String = fieldsAndValues(j)
                     ' send the field/value and confirm it was set correctly.
                     If Not ConfirmField(sField, sValue, 3) Then nConfirmErrs += 1

@@ -39,6 +39,11 @@ Leave:
         m_Display = New MatrixDisplay()
     End Sub
 
+    ' Every Open* makes its display through here, so the matrix wall keeps a MatrixDisplay.
+    Protected Overrides Sub MakeClarityDisplay()
+        m_Display = New MatrixDisplay()
+    End Sub
+
     Public ReadOnly Property LayoutHeight() As Int32
         Get
             Return s_LayoutHeight

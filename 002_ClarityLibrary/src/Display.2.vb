@@ -315,6 +315,33 @@ L0:
         Return False
     End Function
 
+    ''' <summary>
+    ''' For the entries of Colorlist that WhichColorIndices names: shows the pattern, measures it
+    ''' with CSBMeasure and keeps its Yxy in that colour's field. Failed measurements stay clear.
+    ''' </summary>
+    Protected Function MeasureCSBColorSet(ByVal Colorlist() As ePatterns, ByVal WhichColorIndices() As Integer) As ColorSpace.FullYxySet
+        Dim result As New ColorSpace.FullYxySet
+        Dim Yxy As ColorSpace.TypeYxy
+        Dim freqs As ColorSpace.TypeFrequency
+        For Each i As Integer In WhichColorIndices
+            Pattern(Colorlist(i))
+            If CSBMeasure(Yxy, freqs, Colorlist(i)) Then
+                Select Case Colorlist(i)
+                    Case ePatterns.patWhite : result.White = Yxy
+                    Case ePatterns.patRed : result.Red = Yxy
+                    Case ePatterns.patGreen : result.Green = Yxy
+                    Case ePatterns.patBlue : result.Blue = Yxy
+                    Case ePatterns.patCyan, ePatterns.patCyan2 : result.Cyan = Yxy
+                    Case ePatterns.patYellow, ePatterns.patYellow2 : result.Yellow = Yxy
+                    Case ePatterns.patMagenta : result.Magenta = Yxy
+                    Case ePatterns.patGray : result.Gray = Yxy
+                    Case ePatterns.patBlack : result.Black = Yxy
+                End Select
+            End If
+        Next
+        Return result
+    End Function
+
     Public MustOverride Function GetDisplayProfile(ByRef sValue As String) As eDISPLAYPROFILE
     Public MustOverride Function SetDisplayProfile(ByVal profile As eDISPLAYPROFILE) As Boolean
     Public MustOverride Function DisplayProfileAction(ByVal action As eDISPLAYPROFILEACTION) As Boolean
