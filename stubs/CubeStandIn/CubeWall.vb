@@ -64,7 +64,14 @@ Public Class CubeWall
         Background(Sub()
                        Do
                            Dim from As New IPEndPoint(IPAddress.Any, 0)
-                           Dim reply As String = Clarity.Handle(Encoding.ASCII.GetString(udp.Receive(from)))
+                           Dim reply As String
+                           Try
+                               reply = Clarity.Handle(Encoding.ASCII.GetString(udp.Receive(from)))
+                           Catch ex As SocketException
+                               Exit Do
+                           Catch ex As Exception
+                               reply = "ERR"
+                           End Try
                            If reply IsNot Nothing Then
                                Dim bytes() As Byte = Encoding.ASCII.GetBytes(reply & vbCrLf)
                                udp.Send(bytes, Math.Min(bytes.Length, 256), from)
@@ -113,7 +120,12 @@ Public Class CubeWall
             For i As Integer = 0 To n - 1
                 Dim ch As Char = ChrW(buffer(i))
                 If ch = eol Then
-                    Dim reply As String = handler(sb.ToString())
+                    Dim reply As String
+                    Try
+                        reply = handler(sb.ToString())
+                    Catch ex As Exception
+                        reply = "ERR"
+                    End Try
                     sb.Length = 0
                     If reply IsNot Nothing Then
                         Dim bytes() As Byte = Encoding.ASCII.GetBytes(reply & replyEol)

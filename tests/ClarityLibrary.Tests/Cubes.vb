@@ -1,0 +1,40 @@
+''' <summary>
+''' The cube stand-ins the device tests share: a Clarity wall 01-03 on TCP and UDP port 57 of
+''' 127.0.0.1 and on serial COM57, a Mosaic cube on COM58, and a 2x2 matrix wall on 127.0.0.2.
+''' </summary>
+Public Class Cubes
+    Implements IDisposable
+    Public ReadOnly Clarity As New CubeWall({"01", "02", "03"})
+    Public ReadOnly Matrix As New CubeWall({"A1", "A2", "B1", "B2"}) With {.LayoutCols = 2, .LayoutRows = 2}
+
+    Public Sub New()
+        ErrorReport.ShowMsgBox = False
+        Clarity.ServeClarityTcp()
+        Clarity.ServeClarityUdp()
+        Clarity.ServeSerial("COM57")
+        Clarity.ServeSerial("COM58", mosaic:=True)
+        Matrix.ServeClarityTcp("127.0.0.2")
+        For Each c As Cube In Matrix.Cubes
+            c.Fields("1416") = "7"
+        Next
+    End Sub
+
+    ''' <summary>A Clarity wall opened over TCP on the given IDs, with a short I/O delay.</summary>
+    Public Shared Function OpenTcp(ByVal ids As String) As Wall
+        Dim w As New Wall
+        Assert.True(w.OpenWallNetTCP("127.0.0.1"))
+        w.Display.IODelayMs = 60
+        w.SetIDsFromText(ids)
+        Return w
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Clarity.Dispose()
+        Matrix.Dispose()
+    End Sub
+End Class
+
+<CollectionDefinition("Cubes")>
+Public Class CubesCollection
+    Implements ICollectionFixture(Of Cubes)
+End Class
