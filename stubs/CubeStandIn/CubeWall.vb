@@ -93,19 +93,19 @@ Public Class CubeWall
             If File.Exists(comPath) AndAlso File.Exists(ourPath) Then Exit For
             Thread.Sleep(50)
         Next
-        ' No echo and no line editing on either end.
-        For Each p As String In {comPath, ourPath}
-            Process.Start(New ProcessStartInfo("stty", "-F " & p & " raw -echo") With {.UseShellExecute = False}).WaitForExit()
-        Next
-        ' Held open so the line stays up while the library closes its end between commands.
-        ' Reads and writes go through separate streams: a FileStream used both ways writes its
-        ' read buffer back out.
+        ' Held open so the line stays up (socat ends when a side is left with no one on it)
+        ' while the library, or stty below, closes its end. Reads and writes go through
+        ' separate streams: a FileStream used both ways writes its read buffer back out.
         Dim hold As New FileStream(comPath, FileMode.Open, FileAccess.Write, FileShare.ReadWrite)
         Dim input As New FileStream(ourPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
         Dim output As New FileStream(ourPath, FileMode.Open, FileAccess.Write, FileShare.ReadWrite)
         m_stop.Add(AddressOf hold.Dispose)
         m_stop.Add(AddressOf input.Dispose)
         m_stop.Add(AddressOf output.Dispose)
+        ' No echo and no line editing on either end.
+        For Each p As String In {comPath, ourPath}
+            Process.Start(New ProcessStartInfo("stty", "-F " & p & " raw -echo") With {.UseShellExecute = False}).WaitForExit()
+        Next
         Dim handler As Func(Of String, String) = AddressOf Clarity.Handle
         If mosaic Then handler = AddressOf Clarity.HandleMosaic
         Background(Sub() ServeStream(input, output, handler, vbCr, vbCrLf))
