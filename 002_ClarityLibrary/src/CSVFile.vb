@@ -1209,6 +1209,8 @@ ErrorHandler:
 
     Protected Sub SetFileInfo(ByVal info As FileInfo)
         m_FileInfo = info
+        ' FileInfo caches Exists; the file may have been made since (by this instance, too).
+        m_FileInfo.Refresh()
 
         If m_FileInfo.Exists Then
             ' The file's last write time becomes the timestamp for any line without a leading
