@@ -267,10 +267,10 @@ Err_Handler:
 
 		sLampState = GetField("/output/1/lamp_state")
 		sChipState = GetField("/color_sensor/1/balance_status")
-		' Requiring the field path rules out the empty string GetField returns on failure.
-		' Both lamp and balance checks must pass.
-		bIsOn = sLampState.Contains("/output/1/lamp_state") AndAlso sLampState.Contains("on")
-		bIsOK = sChipState.Contains("/color_sensor/1/balance_status") AndAlso sChipState.Contains("ok")
+		' The empty string GetField returns on failure fails both. Both lamp and balance checks
+		' must pass.
+		bIsOn = sLampState.Contains("on")
+		bIsOK = sChipState.Contains("ok")
 		Return bIsOn And bIsOK
 
 Err_Handler:
@@ -491,7 +491,7 @@ Err_Handler:
 #Region "Common Fields"
 
 	''' <summary>
-	''' All pending replies are consumed, and only the first FieldIs whose data contains
+	''' All pending replies are consumed, and the value of the first FieldIs whose data contains
 	''' sFieldName is returned. Other items in the batch, such as an unsolicited Alive, are
 	''' dropped. The match is by substring. Returns "" on timeout, no match or error.
 	''' </summary>
@@ -510,7 +510,7 @@ Err_Handler:
 			Dim item As ZenrazoProtocol.Item
 			For Each item In oItems
 				If item.Word = "FieldIs" AndAlso item.Data.Contains(sFieldName) Then
-					Return item.Data
+					Return ZenrazoList.ParseToAnswer(item.Data)
 				End If
 			Next item
 		End If
@@ -652,6 +652,7 @@ Err_Handler:
 		' High levels just care if CCA IS enabled or Not,
 		' not about the particular values in each CCA cell, so this is
 		' simple.
+		Return GetField(pathCpu1 + "prj_cca_enable") = "1"
 	End Function
 
 	Public Overrides Sub SetCSCEnable(ByVal bEnable As Boolean)
@@ -829,7 +830,7 @@ Err_Handler:
 	End Sub
 
 	Public Overrides Function GetWhiteBoostEnabled() As Boolean
-		Return (GetField("blah/blah") = "1")
+		Return (GetField("/output/1/lamp_boost") = "1")
 	End Function
 
 	''' <summary>
@@ -1262,7 +1263,7 @@ Err_Handler:
 
 	Public Overrides Function MeasureCSBColors(ByVal IsRefColorMeas As Boolean,
 					 ByVal Colorlist() As ePatterns, ByVal WhichColorIndices() As Integer) As ColorSpace.FullYxySet
-
+		Return MeasureCSBColorSet(Colorlist, WhichColorIndices)
 	End Function
 
 	Public Overrides Function GetCSBFirmwareRevision() As Integer
@@ -1439,8 +1440,8 @@ Err_Handler:
 #Region "Display Profiles"
 
 	''' <summary>
-	''' Uses Contains rather than equality because GetField returns the whole FieldIs data,
-	''' which also holds the field path. Checks run in this fixed order and the first hit wins.
+	''' Uses Contains rather than equality, so the text may hold more than the profile name.
+	''' Checks run in this fixed order and the first hit wins.
 	''' Unknown text, or Nothing raising an error, gives INVALID_PROFILE.
 	''' </summary>
 	Public Shared Function GarlarexDisplayProfile(ByVal sProfile As String) As eDISPLAYPROFILE

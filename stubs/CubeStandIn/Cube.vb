@@ -13,6 +13,11 @@ Public Class Cube
     ''' <summary>CIE XYZ of the red, green and blue primaries at full drive.</summary>
     Public ReadOnly Primaries(,) As Double = {{41.2, 21.3, 1.9}, {35.8, 71.5, 11.9}, {18.0, 7.2, 94.8}}
     Private m_mailbox As List(Of Integer)
+    ''' <summary>Zenrazo fields by path (the CPU part of a path written as "&lt;cpu&gt;").</summary>
+    Public ReadOnly Paths As New Dictionary(Of String, String)
+    Public AliveText As String = "zenrazo"
+    Public Reboots As Integer
+    Public ReadOnly Engine As New LedEngine
 
     Public Sub New(ByVal sID As String, ByVal productType As Integer, ByVal lampMinutes As Integer)
         ID = sID
@@ -29,6 +34,10 @@ Public Class Cube
         Fields("SLOT.COUNT") = "8"
         Fields("BACKLIGHT.INTENSITY") = "255"
         Strings("PRODUCT") = "Cube type " & productType
+        Paths("/output/1/lamp_state") = "on"
+        Paths("/color_sensor/1/balance_status") = "ok"
+        Paths("/color_sensor/1/measure") = "none"
+        Paths("/output/1/display/profile") = "simulation"
         ' Margay2 layout: an RGB matrix, then a CGY matrix, as IEEE-754 bit patterns.
         Dim cal() As Single = {0.01F, 0.001F, 0, 0, 0.01F, 0, 0, 0.002F, 0.01F,
                                0.011F, 0, 0.001F, 0, 0.0105F, 0, 0.001F, 0, 0.0095F}

@@ -8,6 +8,7 @@ Public Class CubeWall
     ''' <summary>Matrix layout: columns and rows; the cubes fill it row by row.</summary>
     Public LayoutCols, LayoutRows As Integer
     Public ReadOnly Clarity As ClarityProtocol
+    Public ReadOnly Zenrazo As ZenrazoInterpreter
     Private ReadOnly m_stop As New List(Of Action)
 
     Public Sub New(ByVal ids As IEnumerable(Of String), Optional ByVal productType As Integer = 12, Optional ByVal lampMinutes As Integer = 120)
@@ -15,6 +16,7 @@ Public Class CubeWall
             Cubes.Add(New Cube(id, productType, lampMinutes))
         Next
         Clarity = New ClarityProtocol(Me)
+        Zenrazo = New ZenrazoInterpreter(Me)
     End Sub
 
     Default Public ReadOnly Property Cube(ByVal id As String) As Cube
@@ -39,10 +41,40 @@ Public Class CubeWall
         Return Cubes(r * LayoutCols + c).ID
     End Function
 
-    ''' <summary>Clarity list "1": {1,HI,LO,N} reads N bytes, {0,HI,LO,data...} writes.</summary>
-    Public Overridable Function I2C(ByVal c As Cube, ByVal request() As Integer) As String
-        Return Nothing
+    ''' <summary>
+    ''' Clarity list "1", the I2C pass-through to the LED engine (device &amp;H214):
+    ''' {1,HI,LO,N} reads N bytes, {0,HI,LO,data...} writes them.
+    ''' </summary>
+    Public Function I2C(ByVal c As Cube, ByVal request() As Integer) As String
+        If request.Length < 4 OrElse request(1) * 256 + request(2) <> &H214 Then Return Nothing
+        If request(0) = 1 Then
+            Return CubeStandIn.Cube.FormatList(request.Take(4).Concat(c.Engine.Read(request(3)).Select(Function(b) CInt(b))), 2)
+        End If
+        c.Engine.Write(request.Skip(3).Select(Function(b) CByte(b)).ToArray())
+        Return CubeStandIn.Cube.FormatList({0, request(1), request(2), request.Length - 3}, 2)
     End Function
+
+    ''' <summary>
+    ''' Zenrazo on TCP port 7090 of every local address: the cube is the one whose ID is the last
+    ''' number of the address the connection reached; with no such cube the link is dropped.
+    ''' </summary>
+    Public Sub ServeZenrazoTcp(Optional ByVal port As Integer = 7090)
+        Dim listener As New TcpListener(IPAddress.Any, port)
+        listener.Start()
+        m_stop.Add(AddressOf listener.Stop)
+        Background(Sub()
+                       Do
+                           Dim client As TcpClient = listener.AcceptTcpClient()
+                           Dim local As Byte() = CType(client.Client.LocalEndPoint, IPEndPoint).Address.GetAddressBytes()
+                           Dim c As Cube = Cubes.FirstOrDefault(Function(k) k.ID.TrimStart("0"c) = local(3).ToString())
+                           If c Is Nothing Then
+                               client.Close()
+                           Else
+                               Background(Sub() ServeStream(client.GetStream(), client.GetStream(), Function(line) Zenrazo.Handle(c, line), vbLf, vbLf))
+                           End If
+                       Loop
+                   End Sub)
+    End Sub
 
     ''' <summary>Clarity ASCII on TCP port 57 of the address: LF-ended requests, one reply per write.</summary>
     Public Sub ServeClarityTcp(Optional ByVal address As String = "127.0.0.1", Optional ByVal port As Integer = 57)

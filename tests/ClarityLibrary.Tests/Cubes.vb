@@ -1,11 +1,13 @@
 ''' <summary>
 ''' The cube stand-ins the device tests share: a Clarity wall 01-03 on TCP and UDP port 57 of
-''' 127.0.0.1 and on serial COM57, a Mosaic cube on COM58, and a 2x2 matrix wall on 127.0.0.2.
+''' 127.0.0.1 and on serial COM57, a Mosaic cube on COM58, a 2x2 matrix wall on 127.0.0.2, and
+''' Zenrazo cubes 1-4 on port 7090 of 127.0.0.1-4.
 ''' </summary>
 Public Class Cubes
     Implements IDisposable
     Public ReadOnly Clarity As New CubeWall({"01", "02", "03"})
     Public ReadOnly Matrix As New CubeWall({"A1", "A2", "B1", "B2"}) With {.LayoutCols = 2, .LayoutRows = 2}
+    Public ReadOnly Zenrazo As New CubeWall({"1", "2", "3", "4"})
 
     Public Sub New()
         ErrorReport.ShowMsgBox = False
@@ -14,6 +16,7 @@ Public Class Cubes
         Clarity.ServeSerial("COM57")
         Clarity.ServeSerial("COM58", mosaic:=True)
         Matrix.ServeClarityTcp("127.0.0.2")
+        Zenrazo.ServeZenrazoTcp()
         For Each c As Cube In Matrix.Cubes
             c.Fields("1416") = "7"
         Next
@@ -31,6 +34,7 @@ Public Class Cubes
     Public Sub Dispose() Implements IDisposable.Dispose
         Clarity.Dispose()
         Matrix.Dispose()
+        Zenrazo.Dispose()
     End Sub
 End Class
 
