@@ -42,6 +42,7 @@ Public Class Cube
         Dim cal() As Single = {0.01F, 0.001F, 0, 0, 0.01F, 0, 0, 0.002F, 0.01F,
                                0.011F, 0, 0.001F, 0, 0.0105F, 0, 0.001F, 0, 0.0095F}
         Lists("CSB.CALIBRATION") = FormatList(cal.Select(Function(f) BitConverter.ToInt32(BitConverter.GetBytes(f), 0)))
+        Engine.Colours = AddressOf EngineColour
     End Sub
 
     Public Shared Function FormatList(ByVal values As IEnumerable(Of Integer), Optional ByVal digits As Integer = 8) As String
@@ -52,6 +53,13 @@ Public Class Cube
         Dim inner As String = s.Trim().TrimStart("{"c).TrimEnd("}"c)
         If inner.Trim() = "" Then Return New Integer() {}
         Return inner.Split(","c).Select(Function(t) Convert.ToInt32(t.Trim(), 16)).ToArray()
+    End Function
+
+    ''' <summary>XYZ of a colour (red, green, blue, yellow, cyan, magenta, white) over white's Y.</summary>
+    Private Function EngineColour(ByVal index As Integer) As Double()
+        Dim drive(,) As Integer = {{1, 0, 0}, {0, 1, 0}, {0, 0, 1}, {1, 1, 0}, {0, 1, 1}, {1, 0, 1}, {1, 1, 1}}
+        Dim whiteY As Double = Primaries(0, 1) + Primaries(1, 1) + Primaries(2, 1)
+        Return Enumerable.Range(0, 3).Select(Function(k) Enumerable.Range(0, 3).Sum(Function(p) drive(index, p) * Primaries(p, k)) / whiteY).ToArray()
     End Function
 
     ''' <summary>Drive levels 0..1 of red, green and blue for what is on show.</summary>

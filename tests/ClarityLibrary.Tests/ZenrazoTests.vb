@@ -127,7 +127,7 @@ Public Class ZenrazoTests
         Assert.Equal(7, d.GetCSBFirmwareRevision())
 
         Assert.True(d.i2cWrite(&H214, 3, New Byte() {1, 2, 3}))
-        Assert.Equal(New Byte() {0, LedEngine.CmdErr}, d.i2cRead(&H214, 2))
+        Assert.Equal(New Byte() {0, LedEngine.Ready Or LedEngine.CmdErr}, d.i2cRead(&H214, 2))
         Assert.Null(d.i2cRead(&H214, 0))
         Dim reboots As Integer = cubes.Zenrazo("4").Reboots
         d.Reset()
