@@ -8,7 +8,7 @@ Public Class ClarityMatrixTests
         Dim m As New ClarityMatrix
         Assert.True(m.OpenWallNetTCP("127.0.0.2"))
         Assert.IsType(Of MatrixDisplay)(m.Display)
-        m.Display.IODelayMs = 60
+        m.Display.IODelayMs = 100
         Assert.True(m.QueryLayoutSize())
         Assert.Equal(2, m.LayoutWidth)
         Dim seen As New List(Of String)

@@ -26,7 +26,7 @@ Public Class Cubes
     Public Shared Function OpenTcp(ByVal ids As String) As Wall
         Dim w As New Wall
         Assert.True(w.OpenWallNetTCP("127.0.0.1"))
-        w.Display.IODelayMs = 60
+        w.Display.IODelayMs = 100
         w.SetIDsFromText(ids)
         Return w
     End Function

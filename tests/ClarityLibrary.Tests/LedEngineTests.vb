@@ -22,7 +22,7 @@ Public Class LedEngineTests
             Assert.True(w.OpenIntegratedTCP("127.0.0"))
             w.SetIDsFromText("3")
         End If
-        w.Display.IODelayMs = 60
+        w.Display.IODelayMs = 100
         Assert.True(w.CheckForLEDproductType())
         Return w
     End Function
