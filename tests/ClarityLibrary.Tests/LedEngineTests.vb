@@ -1,4 +1,4 @@
-Imports LED = ClarityLibrary.LEDdisplay3021
+Imports L3021 = ClarityLibrary.LEDdisplay3021
 
 ''' <summary>Each job group on an LED wall of each kind: Clarity cube 03 and Zenrazo cube 3.</summary>
 <Collection("Cubes")>
@@ -42,15 +42,15 @@ Public Class LedEngineTests
     <Theory, InlineData("clarity"), InlineData("zenrazo")>
     Public Sub StatusAndVersions(ByVal kind As String)
         Dim engine As LedEngine = Nothing
-        Dim led As LED = OpenLedWall(kind, engine).Display3021
+        Dim led As L3021 = OpenLedWall(kind, engine).Display3021
         Dim updates As Integer
         AddHandler led.UpdatedSystemStatus, Sub() updates += 1
         Assert.True(led.ReadSystemStatus())
-        Assert.True(led.SystemStatus(LED.SysStat.rdy))
+        Assert.True(led.SystemStatus(L3021.SysStat.rdy))
         Assert.False(led.CalUnlocked)
         Assert.True(led.GetDSPstatus())
         Assert.True(led.DSPstatusOK)
-        Assert.False(led.DSPstatus(LED.DSPstat.cal_en))
+        Assert.False(led.DSPstatus(L3021.DSPstat.cal_en))
         Assert.True(led.GetDSPSoftwareVersion())
         Assert.Equal(&H30201UI, led.VersionDSP)
         Assert.True(led.GetARMSoftwareVersions())
@@ -63,38 +63,38 @@ Public Class LedEngineTests
     <Theory, InlineData("clarity"), InlineData("zenrazo")>
     Public Sub CcaTable(ByVal kind As String)
         Dim engine As LedEngine = Nothing
-        Dim led As LED = OpenLedWall(kind, engine).Display3021
+        Dim led As L3021 = OpenLedWall(kind, engine).Display3021
         Dim sx As String = "", sy As String = "", sg As String = ""
-        Assert.True(led.SetCCAdesired(LED.CCAindex.Cyan, "0.17", "0.315", "0.9", True))
-        Assert.True(led.GetCCAdesired(LED.CCAindex.Cyan, sx, sy, sg))
+        Assert.True(led.SetCCAdesired(L3021.CCAindex.Cyan, "0.17", "0.315", "0.9", True))
+        Assert.True(led.GetCCAdesired(L3021.CCAindex.Cyan, sx, sy, sg))
         Assert.Equal(0.315, CDbl(sy), 4)
-        Assert.Equal(0.9, led.CCA(LED.CCAindex.Cyan).gain, 4)
-        Assert.False(led.SetCCAdesired(LED.CCAindex.Cyan, "1.5", "0.3", "1", True))
-        Assert.True(led.SetCCAoffset(LED.CCAindex.Red, "-0.01", "0.02", "1.1", True))
-        Assert.True(led.GetCCAoffset(LED.CCAindex.Red, sx, sy, sg))
+        Assert.Equal(0.9, led.CCA(L3021.CCAindex.Cyan).gain, 4)
+        Assert.False(led.SetCCAdesired(L3021.CCAindex.Cyan, "1.5", "0.3", "1", True))
+        Assert.True(led.SetCCAoffset(L3021.CCAindex.Red, "-0.01", "0.02", "1.1", True))
+        Assert.True(led.GetCCAoffset(L3021.CCAindex.Red, sx, sy, sg))
         Assert.Equal(-0.01, CDbl(sx), 4)
         Assert.Equal(1.1, CDbl(sg), 4)
         Assert.True(led.SetCCAfunction(2))
         Assert.Equal(2, engine.CcaFunction)
         Assert.False(led.SetCCAfunction(3))
         Dim x, y As Double
-        LED.GetProfileTarget(eDISPLAYPROFILE.dpSTUDIO_MONITOR, LED.CCAindex.Green, x, y)
+        L3021.GetProfileTarget(eDISPLAYPROFILE.dpSTUDIO_MONITOR, L3021.CCAindex.Green, x, y)
         Assert.Equal({0.3, 0.6}, {x, y})
-        Assert.Throws(Of Exception)(Sub() LED.GetProfileTarget(eDISPLAYPROFILE.dpCUSTOM, LED.CCAindex.Red, x, y))
+        Assert.Throws(Of Exception)(Sub() L3021.GetProfileTarget(eDISPLAYPROFILE.dpCUSTOM, L3021.CCAindex.Red, x, y))
         led.ConnectionClose()
     End Sub
 
     <Theory, InlineData("clarity"), InlineData("zenrazo")>
     Public Sub LedDrive(ByVal kind As String)
         Dim engine As LedEngine = Nothing
-        Dim led As LED = OpenLedWall(kind, engine).Display3021
+        Dim led As L3021 = OpenLedWall(kind, engine).Display3021
         Dim v As UShort
-        Assert.True(led.SetDACOverride(LED.ReqColor.GREEN, LED.DACChannel.Sample1, 777))
-        Assert.True(led.GetDACSetting(LED.ReqColor.GREEN, LED.DACChannel.Sample1, v))
+        Assert.True(led.SetDACOverride(L3021.ReqColor.GREEN, L3021.DACChannel.Sample1, 777))
+        Assert.True(led.GetDACSetting(L3021.ReqColor.GREEN, L3021.DACChannel.Sample1, v))
         Assert.Equal(777US, v)
-        Assert.True(led.GetDACReading(LED.ReqColor.BLUE))
+        Assert.True(led.GetDACReading(L3021.ReqColor.BLUE))
         Assert.Equal(CUShort(engine.Dac(2, 2)), led.DAC)
-        Assert.True(led.GetLEDTemp(LED.ReqColor.RED))
+        Assert.True(led.GetLEDTemp(L3021.ReqColor.RED))
         Assert.Equal(100US, led.TEMP)
         Assert.True(led.SetLEDGain(0.75))
         Assert.True(led.GetLEDGain())
@@ -108,19 +108,19 @@ Public Class LedEngineTests
     <Theory, InlineData("clarity"), InlineData("zenrazo")>
     Public Sub Sensor(ByVal kind As String)
         Dim engine As LedEngine = Nothing
-        Dim led As LED = OpenLedWall(kind, engine).Display3021
-        Assert.True(led.GetXYZ(LED.CCAindex.White))
+        Dim led As L3021 = OpenLedWall(kind, engine).Display3021
+        Assert.True(led.GetXYZ(L3021.CCAindex.White))
         Assert.Equal(1.0, led.Y, 3)
         Assert.Equal(0.95, led.X, 2)
         Dim u As New ColorSpace.u16Color With {.red = 100, .green = 2000, .blue = 30000}
-        Assert.True(led.SetInternalMeasuredColor(LED.ReqColor.BLUE, u))
+        Assert.True(led.SetInternalMeasuredColor(L3021.ReqColor.BLUE, u))
         led.AverageMeasurements = True
-        Assert.True(led.GetInternalMeasuredColor(LED.ReqColor.BLUE))
+        Assert.True(led.GetInternalMeasuredColor(L3021.ReqColor.BLUE))
         Assert.Equal({100US, 2000US, 30000US}, {led.MeasuredRed, led.MeasuredGreen, led.MeasuredBlue})
         Assert.Equal(1, led.AverageCount)
         Dim c As New ColorSpace.TypeYxy(0.64, 0.33)
         c.Y1 = 20
-        Assert.True(led.SetExternalMeasuredColor(LED.ReqColor.RED, c))
+        Assert.True(led.SetExternalMeasuredColor(L3021.ReqColor.RED, c))
         Assert.Equal(1000, engine.ExternalMeasured(0, 2))
         Assert.True(led.SetInternalSensorDuration(5, 6, 7, 8))
         Dim d, r, g, b As Byte
@@ -132,29 +132,29 @@ Public Class LedEngineTests
     <Theory, InlineData("clarity"), InlineData("zenrazo")>
     Public Sub EepromAndProjection(ByVal kind As String)
         Dim engine As LedEngine = Nothing
-        Dim led As LED = OpenLedWall(kind, engine).Display3021
+        Dim led As L3021 = OpenLedWall(kind, engine).Display3021
         Dim b1, b2, b3, b4 As Byte
         Assert.True(led.ReadEEPROMdata(b1, b2, b3, b4))
         Dim before As UInteger = led.BytesToDWord(b1, b2, b3, b4)
         Assert.True(led.SetEEPROMrecording(True))
-        Assert.True(led.SystemStatus(LED.SysStat.ee))
+        Assert.True(led.SystemStatus(L3021.SysStat.ee))
         Assert.True(led.SetLEDGain(0.5))
         Assert.True(led.SetEEPROMrecording(False))
         Assert.True(led.ReadEEPROMdata(b1, b2, b3, b4))
         Assert.Equal(before + 1UI, led.BytesToDWord(b1, b2, b3, b4))
-        Dim mode As LED.ProjectionMode
-        Assert.True(led.SetProjectionMode(LED.ProjectionMode.Freeze))
+        Dim mode As L3021.ProjectionMode
+        Assert.True(led.SetProjectionMode(L3021.ProjectionMode.Freeze))
         Assert.True(led.GetProjectionMode(mode))
-        Assert.Equal(LED.ProjectionMode.Freeze, mode)
-        Assert.True(led.ShowCurtain(LED.Pattern3021.RED))
+        Assert.Equal(L3021.ProjectionMode.Freeze, mode)
+        Assert.True(led.ShowCurtain(L3021.Pattern3021.RED))
         Assert.True(led.GetProjectionMode(mode))
-        Assert.Equal(LED.ProjectionMode.Curtain, mode)
+        Assert.Equal(L3021.ProjectionMode.Curtain, mode)
         Assert.Equal(New Byte() {0, 0, 255, 0}, engine.ForeColor)
-        Assert.True(led.ShowPattern(LED.Pattern3021.Ramp_V))
+        Assert.True(led.ShowPattern(L3021.Pattern3021.Ramp_V))
         Assert.Equal(2, CInt(engine.Pattern))
-        Assert.True(led.ShowPattern(LED.Pattern3021.NONE))
+        Assert.True(led.ShowPattern(L3021.Pattern3021.NONE))
         Assert.True(led.GetProjectionMode(mode))
-        Assert.Equal(LED.ProjectionMode.Normal, mode)
+        Assert.Equal(L3021.ProjectionMode.Normal, mode)
         Assert.True(led.SetForeColor(1, 300, 2))
         Assert.True(led.SetFlip(3))
         Assert.False(led.SetFlip(4))
@@ -170,10 +170,10 @@ Public Class LedEngineTests
     <Theory, InlineData("clarity"), InlineData("zenrazo")>
     Public Sub CalibrationLockAndModes(ByVal kind As String)
         Dim engine As LedEngine = Nothing
-        Dim led As LED = OpenLedWall(kind, engine).Display3021
+        Dim led As L3021 = OpenLedWall(kind, engine).Display3021
         Assert.True(led.LockCalibration())
         Assert.False(led.SetCalibrationMode(True))
-        Assert.True(led.SystemStatus(LED.SysStat.cmderr))
+        Assert.True(led.SystemStatus(L3021.SysStat.cmderr))
         Assert.True(led.UnlockCalibration())
         Assert.True(led.CalUnlocked)
         Assert.True(led.SetCalibrationMode(True))
