@@ -59,32 +59,33 @@ Public Class CubeWall
     ''' number of the address the connection reached; with no such cube the link is dropped.
     ''' </summary>
     Public Sub ServeZenrazoTcp(Optional ByVal port As Integer = 7090)
-        Dim listener As New TcpListener(IPAddress.Any, port)
-        listener.Start()
-        m_stop.Add(AddressOf listener.Stop)
-        Background(Sub()
-                       Do
-                           Dim client As TcpClient = listener.AcceptTcpClient()
-                           Dim local As Byte() = CType(client.Client.LocalEndPoint, IPEndPoint).Address.GetAddressBytes()
-                           Dim c As Cube = Cubes.FirstOrDefault(Function(k) k.ID.TrimStart("0"c) = local(3).ToString())
-                           If c Is Nothing Then
-                               client.Close()
-                           Else
-                               Background(Sub() ServeStream(client.GetStream(), client.GetStream(), Function(line) Zenrazo.Handle(c, line), vbLf, vbLf))
-                           End If
-                       Loop
-                   End Sub)
+        Listen(New IPEndPoint(IPAddress.Any, port),
+               Sub(client)
+                   Dim local As Byte() = CType(client.Client.LocalEndPoint, IPEndPoint).Address.GetAddressBytes()
+                   Dim c As Cube = Cubes.FirstOrDefault(Function(k) k.ID.TrimStart("0"c) = local(3).ToString())
+                   If c Is Nothing Then
+                       client.Close()
+                   Else
+                       ServeStream(client.GetStream(), client.GetStream(), Function(line) Zenrazo.Handle(c, line), vbLf, vbLf)
+                   End If
+               End Sub)
     End Sub
 
     ''' <summary>Clarity ASCII on TCP port 57 of the address: LF-ended requests, one reply per write.</summary>
     Public Sub ServeClarityTcp(Optional ByVal address As String = "127.0.0.1", Optional ByVal port As Integer = 57)
-        Dim listener As New TcpListener(IPAddress.Parse(address), port)
+        Listen(New IPEndPoint(IPAddress.Parse(address), port),
+               Sub(client) ServeStream(client.GetStream(), client.GetStream(), AddressOf Clarity.Handle, vbLf, vbCrLf))
+    End Sub
+
+    ''' <summary>Accepts TCP links on the end point, each served on a thread of its own.</summary>
+    Private Sub Listen(ByVal endPoint As IPEndPoint, ByVal serve As Action(Of TcpClient))
+        Dim listener As New TcpListener(endPoint)
         listener.Start()
         m_stop.Add(AddressOf listener.Stop)
         Background(Sub()
                        Do
                            Dim client As TcpClient = listener.AcceptTcpClient()
-                           Background(Sub() ServeStream(client.GetStream(), client.GetStream(), AddressOf Clarity.Handle, vbLf, vbCrLf))
+                           Background(Sub() serve(client))
                        Loop
                    End Sub)
     End Sub
@@ -180,10 +181,6 @@ Public Class CubeWall
                             End Sub)
         t.IsBackground = True
         t.Start()
-    End Sub
-
-    Protected Sub OnStop(ByVal a As Action)
-        m_stop.Add(a)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
