@@ -1273,7 +1273,7 @@ Err_Handler:
 
 		On Error GoTo Err_Handler
 
-		iRetVal = ZenrazoList.ParseToAnswer(GetField(pathCpu1 + "sensor_color_version"))
+		iRetVal = GetField(pathCpu1 + "sensor_color_version")
 
 Err_Handler:
 		Return CInt(iRetVal)
