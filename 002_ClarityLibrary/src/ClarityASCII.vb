@@ -639,15 +639,18 @@ L0:
         Public toPort As Integer        ' usuually 57
         Private s_sock As Socket = New Socket(Sockets.AddressFamily.InterNetwork, Sockets.SocketType.Dgram, Sockets.ProtocolType.Udp)
         ''' <summary>
-        ''' These events are shared by every helper instance and are reset after each wait.
+        ''' Shared by every helper instance and reset after each wait.
         ''' </summary>
         Private Shared sendDone As New ManualResetEvent(False)
-        Private Shared recvDone As New ManualResetEvent(False)
+        ''' <summary>
+        ''' A receive left pending by a call that timed out; the next call waits on it.
+        ''' </summary>
+        Private s_rsPending As ReadState
 
         ''' async callback and helper class
         Private Shared Sub RecvFromCallback(ByVal ar As IAsyncResult)
+            Dim rs As ReadState = CType(ar.AsyncState, ReadState)
             Try
-                Dim rs As ReadState = CType(ar.AsyncState, ReadState)
                 Dim remoteEP As EndPoint = New IPEndPoint(IPAddress.Any, 0)
                 Dim numBytesRead As Integer = rs.sock.EndReceiveFrom(ar, remoteEP)
                 If numBytesRead > 0 Then
@@ -657,7 +660,7 @@ L0:
             Finally
                 ' Set in Finally so RoundTrip's wait ends even when the receive fails. strReply
                 ' then stays Nothing.
-                recvDone.Set()
+                rs.recvDone.Set()
             End Try
         End Sub
 
@@ -680,6 +683,7 @@ L0:
             ''' </summary>
             Public buffer(255) As Byte
             Public strReply As String
+            Public recvDone As New ManualResetEvent(False)
         End Class
 
         Public Sub Close()
@@ -708,20 +712,26 @@ L0:
                 ' The reply is accepted from any sender, not only toAddr.
                 Dim toEP As EndPoint = New IPEndPoint(IPAddress.Any, 0)   ' first from anyone
 
+                ' setup to receive answer. A receive that a late reply completed is dropped, with
+                ' any other pending input, so each command reads its own answer.
+                If s_rsPending Is Nothing OrElse s_rsPending.recvDone.WaitOne(0, False) Then
+                    While s_sock.Available > 0
+                        s_sock.Receive(New Byte(255) {})
+                    End While
+                    s_rsPending = New ReadState
+                    s_rsPending.sock = s_sock
+                    s_sock.BeginReceiveFrom(s_rsPending.buffer, 0, s_rsPending.buffer.Length, SocketFlags.None, toEP, AddressOf RecvFromCallback, s_rsPending)
+                End If
+                Dim rs As ReadState = s_rsPending
+
                 '''' write - send cmd async and wait for it to send (short time o/w)
                 Dim abSend() As Byte = System.Text.Encoding.ASCII.GetBytes(strSend)
                 s_sock.BeginSendTo(abSend, 0, abSend.Length, SocketFlags.None, remoteEP, AddressOf SendToCallback, s_sock)
                 Dim bSendOk As Boolean = sendDone.WaitOne(nTimeoutMs, False) : sendDone.Reset()
                 If bSendOk Then
-                    '''' read - start async read and then wait until we get it the reply, or time out
-
-                    ' setup to receive answer
-                    Dim rs As ReadState = New ReadState
-                    rs.sock = s_sock
-
-                    ' send and receive
-                    s_sock.BeginReceiveFrom(rs.buffer, 0, rs.buffer.Length, SocketFlags.None, toEP, AddressOf RecvFromCallback, rs)
-                    Dim bRecvOk As Boolean = recvDone.WaitOne(nTimeoutMs, False) : recvDone.Reset()
+                    '''' read - wait until we get the reply, or time out
+                    Dim bRecvOk As Boolean = rs.recvDone.WaitOne(nTimeoutMs, False)
+                    If bRecvOk Then s_rsPending = Nothing
                     If bRecvOk AndAlso Not rs.strReply Is Nothing Then
                         If rs.strReply.Length > 0 Then
                             strRecv = rs.strReply

@@ -624,7 +624,7 @@ Public Class WallMeasurement
     Return True
   End Function
   Public Function GetColors(ByVal CubeID As String) As ColorSpace.FullYxySet
-    Dim id As Object = m_MeasurementCollection.Item(CubeID)
+    Dim id As Object = If(m_MeasurementCollection.Contains(CubeID), m_MeasurementCollection.Item(CubeID), Nothing)
     If id Is Nothing Then Return Nothing
     Return CType(id, FullYxySet)
   End Function

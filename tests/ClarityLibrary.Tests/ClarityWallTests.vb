@@ -40,6 +40,9 @@ Public Class ClarityWallTests
         Dim none As String = ""
         Dim udp As New Wall
         Assert.True(udp.OpenWallNetUDP("127.0.0.1"))
+        udp.SetIDsFromText("01,07,02")
+        Assert.Equal(Wall.ConnectionState.kSomeConfirmed, Confirm(udp, none))
+        Assert.Equal("07", none)
         udp.SetIDsFromText("01,02")
         Assert.Equal(Wall.ConnectionState.kAllConfirmed, Confirm(udp, none))
         udp.Display.Address = "01"
@@ -110,6 +113,7 @@ Public Class ClarityWallTests
         Assert.Equal(0.329, yxy.White.y2, 3)
         Assert.Equal(78.7, yxy.Cyan.Y1, 1)
         Assert.Equal(0.0, yxy.Red.Y1)
+        Assert.Equal(Nothing, m.GetColors("99"))
         Assert.Equal("0", cubes.Clarity("01").Fields("UNIFORMITY.CORRECTION"))
         w.DisplayConnectionClose()
     End Sub
