@@ -360,11 +360,13 @@ Err_Handler:
 		' open a connection for that display, and the same line is sent and logged per
 		' display. Restore_Address is both the error target and the normal fall-through, so
 		' the address always returns to "**". If a send fails partway, the remaining IDs are
-		' skipped.
+		' skipped. Pending input, such as the answer to an earlier write, is dropped before
+		' each send, so a read gets the answer to its own query.
 		If m_Addr = "**" Then
 			On Error GoTo Restore_Address
 			For Each sID In m_Wall.IDs
 				Address = sID
+				tcpConnection.DiscardInput()
 				tcpConnection.WriteLine(sLine)
 				If Not m_Log Is Nothing Then
 					m_Log.RecordOutput("ADDR=" + Address + " MSG=" + sLine)
@@ -376,6 +378,7 @@ Restore_Address:
 		Else
 			' An error here, e.g. from having no connection, is swallowed, and the line is
 			' neither sent nor logged.
+			tcpConnection.DiscardInput()
 			tcpConnection.WriteLine(sLine)
 			If Not m_Log Is Nothing Then
 				m_Log.RecordOutput("ADDR=" + Address + " MSG=" + sLine)
@@ -491,7 +494,7 @@ Err_Handler:
 #Region "Common Fields"
 
 	''' <summary>
-	''' All pending replies are consumed, and the value of the first FieldIs whose data contains
+	''' All pending replies are consumed, and the value of the last FieldIs whose data contains
 	''' sFieldName is returned. Other items in the batch, such as an unsolicited Alive, are
 	''' dropped. The match is by substring. Returns "" on timeout, no match or error.
 	''' </summary>
@@ -507,6 +510,7 @@ Err_Handler:
 
 		oItems = ReadInputItems()
 		If Not oItems Is Nothing AndAlso oItems.Count > 0 Then
+			oItems.Reverse()	' the newest answer, to this query, comes first
 			Dim item As ZenrazoProtocol.Item
 			For Each item In oItems
 				If item.Word = "FieldIs" AndAlso item.Data.Contains(sFieldName) Then
@@ -533,6 +537,7 @@ Err_Handler:
 
 		oItems = ReadInputItems()
 		If Not oItems Is Nothing AndAlso oItems.Count > 0 Then
+			oItems.Reverse()	' the newest answer, to this query, comes first
 			Dim item As ZenrazoProtocol.Item
 			For Each item In oItems
 				If item.Word = "FieldIs" AndAlso item.Data.Contains(sFieldName) Then
@@ -1370,6 +1375,7 @@ Err_Handler:
 
 			oItems = ReadInputItems()
 			If Not oItems Is Nothing AndAlso oItems.Count > 0 Then
+				oItems.Reverse()	' the newest answer, to this query, comes first
 				Dim item As ZenrazoProtocol.Item
 				For Each item In oItems
 					If item.Word = "I2CTransaction" Then
@@ -1414,6 +1420,7 @@ Err_Handler:
 
 			oItems = ReadInputItems()
 			If Not oItems Is Nothing AndAlso oItems.Count > 0 Then
+				oItems.Reverse()	' the newest answer, to this query, comes first
 				Dim item As ZenrazoProtocol.Item
 				For Each item In oItems
 					If item.Word = "I2CTransaction" Then

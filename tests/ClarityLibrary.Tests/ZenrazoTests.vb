@@ -37,8 +37,9 @@ Public Class ZenrazoTests
         Paths("2")("/output/1/lamp_state") = "on"
         w.BacklightIntensity = 90
         Assert.Equal(90, w.BacklightIntensity)
+        Assert.True(w.EnableCCA())
         Assert.True(w.DisableCCAandCSC())
-        Assert.Equal("no", Paths("2")("/output/1/csc/enable"))
+        Assert.All({"1", "2"}, Sub(id) Assert.Equal("0no", Paths(id)("<cpu>prj_cca_enable") & Paths(id)("/output/1/csc/enable")))
         Assert.True(w.EnableCCA() And w.EnableCSC())
         w.Display.Address = "2"
         Assert.True(w.Display.GetCCAEnabled() And w.Display.GetCSCEnabled())
@@ -83,7 +84,9 @@ Public Class ZenrazoTests
         Assert.Equal("7", d.GetField("/custom/value"))
         Assert.Equal(7, d.GetFieldAsInteger("/custom/value"))
         Assert.Equal(-3, d.GetFieldAsInteger("/no/such", -3))
+        d.SetWhitePeakingLevel(3)
         d.SetWhitePeakingLevel(6)
+        Assert.Equal("6", d.GetField("/output/1/white_peaking"))
         d.SetWhiteBoostEnable(True)
         Assert.True(d.GetWhiteBoostEnabled())
         d.SetCSCEnable(False)
@@ -92,7 +95,6 @@ Public Class ZenrazoTests
         Assert.False(d.GetCCAEnabled())
         d.IndexSet(12)
         d.SecondaryColorBoost(True)
-        Assert.Equal("6", d.GetField("/output/1/white_peaking"))
         Assert.Equal("12", d.GetField("/output/1/delay_calibration"))
         d.CCADownload(Enumerable.Range(0, 33).ToArray())
         Assert.StartsWith("(0x00;0x00;0x00;0x01;", d.GetField("/cpu/1/prj_board_cca_mailbox"))
