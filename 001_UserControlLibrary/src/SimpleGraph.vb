@@ -135,9 +135,11 @@ SafeExit:
         On Error GoTo SafeExit
 
         Dim iSeries As Integer = SeriesCount
+        ' Read before the array grows, so refused data leaves the graph as it was.
+        Dim iLast As Integer = data.GetUpperBound(0)
         ReDim Preserve s_series(iSeries)
         With s_series(iSeries)
-            ReDim .data(0 To data.GetUpperBound(0))
+            ReDim .data(0 To iLast)
             ReDim .points(.data.GetUpperBound(0))
             Array.Copy(data, .data, data.Length)
             .lineColor = Color.Black

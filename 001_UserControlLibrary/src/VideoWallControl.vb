@@ -501,14 +501,14 @@ UseDefault:
     Private Sub overlay_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles overlay.MouseUp
         If Me.s_bMouseDown Then
             Dim ctl As Control
+            ' Every release ends the drag; UnitMouseDownUp is raised only for a unit.
+            Me.s_bMouseDown = False
+            Me.s_LastMouseDownUnit = Nothing
 
             For Each ctl In Me.Controls
                 If TypeOf ctl Is VideoUnitControl Then
                     Dim unit As VideoUnitControl = CType(ctl, VideoUnitControl)
                     If unit.Bounds.Contains(e.Location) Then
-                        Me.s_bMouseDown = False
-                        Me.s_LastMouseDownUnit = Nothing
-
                         RaiseEvent UnitMouseDownUp(unit)
                         Exit Sub
                     End If

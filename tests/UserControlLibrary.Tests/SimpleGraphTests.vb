@@ -30,6 +30,11 @@ Public Class SimpleGraphTests
         Dim form As New Form
         form.Controls.Add(g)
         form.Show()
+        ' A refused series leaves the graph as it was, and the next one is drawn.
+        ReportError.SetErrorReporter(Sub(n, src, desc) Return)
+        Assert.Equal(-1, g.AddSeries(Nothing))
+        ReportError.SetErrorReporter(Nothing)
+        Assert.Equal(0, g.SeriesCount)
         g.SeriesLineColor(g.AddSeries({New PointF(0, 0), New PointF(10, 100), New PointF(20, 1)})) = Color.Red
         Assert.False(g.ShowPlotLogY)
         g.ShowPlotLogY = True

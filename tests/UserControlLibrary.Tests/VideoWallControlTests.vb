@@ -14,8 +14,11 @@ Public Class VideoWallControlTests
     End Function
 
     Private Shared Sub Mouse(ByVal wall As VideoWallControl, ByVal what As String, ByVal unit As VideoUnitControl)
+        Mouse(wall, what, unit.Bounds.Location + New Size(5, 5))
+    End Sub
+
+    Private Shared Sub Mouse(ByVal wall As VideoWallControl, ByVal what As String, ByVal p As Point)
         Dim container As ShapeContainer = wall.Controls.OfType(Of ShapeContainer)().Single()
-        Dim p As Point = unit.Bounds.Location + New Size(5, 5)
         Dim e As New MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0)
         GetType(Control).GetMethod(what, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(container, {e})
     End Sub
@@ -94,7 +97,12 @@ Public Class VideoWallControlTests
         Mouse(wall, "OnMouseUp", wall.UnitAt(1, 1))
         Mouse(wall, "OnMouseMove", wall.UnitAt(0, 1))
         Mouse(wall, "OnMouseClick", wall.UnitAt(1, 0))
-        Assert.Equal({"down 00", "move 11", "up 11", "click 10"}, log)
+        ' A drag released in the strip below the units ends too.
+        wall.TargetAR = 2
+        Mouse(wall, "OnMouseDown", wall.UnitAt(0, 0))
+        Mouse(wall, "OnMouseUp", New Point(wall.Width - 5, wall.Height - 5))
+        Mouse(wall, "OnMouseMove", wall.UnitAt(1, 1))
+        Assert.Equal({"down 00", "move 11", "up 11", "click 10", "down 00"}, log)
     End Sub
 
     <Fact>
