@@ -17,6 +17,11 @@ Public Class Cubes
         Clarity.ServeSerial("COM58", mosaic:=True)
         Matrix.ServeClarityTcp("127.0.0.2")
         Zenrazo.ServeZenrazoTcp()
+        ' Mono sets up its socket poller on the first asynchronous connect, which can outlast a
+        ' link's 300 ms connect timeout; one connect here, waited out, does that first.
+        Using warm As New Net.Sockets.TcpClient
+            warm.BeginConnect("127.0.0.1", 7090, Nothing, Nothing).AsyncWaitHandle.WaitOne(5000)
+        End Using
         For Each c As Cube In Matrix.Cubes
             c.Fields("1416") = "7"
         Next
