@@ -1,7 +1,8 @@
 ' Stand-in for Microsoft.VisualBasic.PowerPacks (ShapeContainer, Shape, RectangleShape), which is
 ' not to be had here. Only the members the wall control uses. The container covers its parent and
 ' is see-through: it paints the controls beneath it, then its shapes, and hands mouse events to
-' the topmost shape under the pointer, in the container's (= the parent's) coordinates.
+' the topmost shape under the pointer (a release to the shape that was pressed), in the
+' container's (= the parent's) coordinates.
 Namespace Microsoft.VisualBasic.PowerPacks
 
     Public Class ShapeContainer
@@ -9,6 +10,7 @@ Namespace Microsoft.VisualBasic.PowerPacks
 
         Public ReadOnly Shapes As New ShapeCollection(Me)
         Private m_lastSize As Size
+        Private m_pressed As Shape
 
         Public Sub New()
             Dock = DockStyle.Fill
@@ -90,8 +92,8 @@ Namespace Microsoft.VisualBasic.PowerPacks
 
         Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
             MyBase.OnMouseDown(e)
-            Dim s As Shape = ShapeAt(e.Location)
-            If s IsNot Nothing Then s.OnMouseDown(e)
+            m_pressed = ShapeAt(e.Location)
+            If m_pressed IsNot Nothing Then m_pressed.OnMouseDown(e)
         End Sub
 
         Protected Overrides Sub OnMouseMove(ByVal e As MouseEventArgs)
@@ -102,7 +104,9 @@ Namespace Microsoft.VisualBasic.PowerPacks
 
         Protected Overrides Sub OnMouseUp(ByVal e As MouseEventArgs)
             MyBase.OnMouseUp(e)
-            Dim s As Shape = ShapeAt(e.Location)
+            ' Like a control, the shape that was pressed gets the release, wherever it is.
+            Dim s As Shape = If(m_pressed, ShapeAt(e.Location))
+            m_pressed = Nothing
             If s IsNot Nothing Then s.OnMouseUp(e)
         End Sub
 

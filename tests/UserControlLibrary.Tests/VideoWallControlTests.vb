@@ -102,7 +102,11 @@ Public Class VideoWallControlTests
         Mouse(wall, "OnMouseDown", wall.UnitAt(0, 0))
         Mouse(wall, "OnMouseUp", New Point(wall.Width - 5, wall.Height - 5))
         Mouse(wall, "OnMouseMove", wall.UnitAt(1, 1))
-        Assert.Equal({"down 00", "move 11", "up 11", "click 10", "down 00"}, log)
+        ' And one released beside the wall, outside the container.
+        Mouse(wall, "OnMouseDown", wall.UnitAt(0, 0))
+        Mouse(wall, "OnMouseUp", New Point(wall.Width + 50, 5))
+        Mouse(wall, "OnMouseMove", wall.UnitAt(1, 1))
+        Assert.Equal({"down 00", "move 11", "up 11", "click 10", "down 00", "down 00"}, log)
     End Sub
 
     <Fact>
