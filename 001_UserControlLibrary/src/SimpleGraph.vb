@@ -14,8 +14,8 @@ Public Class SimpleGraph
     End Structure
 
     ''' <summary>
-    ''' Zero Y values are skipped in log mode. Empty data leaves min at Single.MaxValue and max at
-    ''' Single.MinValue and still returns True. Nothing as data returns False.
+    ''' Zero and negative Y values are skipped in log mode. Empty data leaves min at Single.MaxValue
+    ''' and max at Single.MinValue and still returns True. Nothing as data returns False.
     ''' </summary>
     Public Shared Function FindDataMinMax(ByVal data As PointF(), ByRef ptMin As PointF, ByRef ptMax As PointF, _
                                           Optional ByVal bPlotLogY As Boolean = False) As Boolean
@@ -29,7 +29,7 @@ Public Class SimpleGraph
         ptMin.Y = Single.MaxValue
         Dim y As Single
         For iIndex As Integer = 0 To data.GetUpperBound(0)
-            If Not bPlotLogY OrElse data(iIndex).Y <> 0.0 Then
+            If Not bPlotLogY OrElse data(iIndex).Y > 0.0 Then
                 y = CType(IIf(bPlotLogY, SafeLog(data(iIndex).Y), data(iIndex).Y), Single)
                 If data(iIndex).X > ptMax.X Then ptMax.X = data(iIndex).X
                 If data(iIndex).X < ptMin.X Then ptMin.X = data(iIndex).X
@@ -56,6 +56,8 @@ SafeExit:
         End Get
         Set(ByVal value As Boolean)
             chkPlotLogY.Visible = value
+            ' A checked box turns log mode on or off with it, so the data is replotted.
+            If chkPlotLogY.Checked Then FullMontyReplot()
         End Set
     End Property
 
@@ -336,6 +338,10 @@ SafeExit:
 
         s_Xscale = (s_rangeMax.X - s_rangeMin.X) / CType(s_ptXmax.X - s_ptOrigin.X, Single)
         s_Yscale = (s_rangeMax.Y - s_rangeMin.Y) / CType(s_ptYmax.Y - s_ptOrigin.Y, Single)
+        ' A flat range, such as a single point, would give a zero scale; any other scale plots it
+        ' on the axis.
+        If s_Xscale = 0 Then s_Xscale = 1
+        If s_Yscale = 0 Then s_Yscale = -1
         Return
 SafeExit:
         ReportError.ReportErr(Err.Number, "SimpleGraph.RecalcScale", Err.Description)
@@ -353,7 +359,8 @@ SafeExit:
     End Sub
 
     Private Sub SimpleGraph_PaddingChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.PaddingChanged
-        RecalcExtents()
+        ' The axes move, so the scale and the points follow, as on a resize.
+        SimpleGraph_Resize(sender, e)
     End Sub
 
     Private Sub SimpleGraph_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
@@ -380,7 +387,7 @@ SafeExit:
             e.Graphics.DrawLine(Pens.Black, s_ptYmax.X, s_ptYmax.Y, s_ptYmax.X + s_nTickSize, s_ptYmax.Y)
         End If
 
-        If s_fPixPerTickX > 0 AndAlso s_ptOrigin.X > 0 Then
+        If s_fPixPerTickX > 0 AndAlso s_ptOrigin.X >= 0 Then
             'draw tick marks on X axis
             ptTick.Y = s_ptOrigin.Y
             ptTick.X = s_ptOrigin.X + s_fPixPerTickX
@@ -407,10 +414,11 @@ SafeExit:
                     Dim N As Integer = .data.Length
                     Dim pen As New Pen(.lineColor)
                     For i As Integer = 0 To N - 2
-                        ' In log mode a segment is skipped when its starting point has Y = 0, the
+                        ' In log mode a segment is skipped when its starting point has Y <= 0, the
                         ' same points FindDataMinMax ignores.
-                        If Not PlotLogY OrElse .data(i).Y <> 0 Then e.Graphics.DrawLine(pen, .points(i).X, .points(i).Y, .points(i + 1).X, .points(i + 1).Y)
+                        If Not PlotLogY OrElse .data(i).Y > 0 Then e.Graphics.DrawLine(pen, .points(i).X, .points(i).Y, .points(i + 1).X, .points(i + 1).Y)
                     Next
+                    pen.Dispose()
                 End With
             End If
         Next
@@ -455,8 +463,8 @@ SafeExit:
     End Sub
 
     Private Shared Function SafeLog(ByVal y As Single) As Single
-        ' Zero is mapped to 0 instead of minus infinity. A negative y gives NaN from Math.Log.
-        If y = 0 Then Return 0
+        ' Zero and negative y, which have no log, are mapped to 0 instead of minus infinity or NaN.
+        If y <= 0 Then Return 0
         Return CSng(Math.Log(y))
     End Function
 #End Region

@@ -175,8 +175,10 @@ Public Class VideoUnitControl
         lblID.SetBounds(xOffset, yOffset, smallerDimension, largerDimension)
 
         ' A side of zero or less makes the Font constructor throw, so the old font stays and
-        ' Recover ends the handler.
-        lblID.Font = New Font(lblID.Font.FontFamily, smallerDimension / 2, FontStyle.Bold, GraphicsUnit.Pixel)
+        ' Recover ends the handler. A replaced font is disposed.
+        Dim oldFont As Font = lblID.Font
+        lblID.Font = New Font(oldFont.FontFamily, smallerDimension / 2, FontStyle.Bold, GraphicsUnit.Pixel)
+        oldFont.Dispose()
 
 Recover:
     End Sub

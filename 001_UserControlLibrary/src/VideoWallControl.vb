@@ -363,8 +363,8 @@ UseDefault:
             For r = 0 To Me.Rows - 1
                 For c = 0 To Me.Cols - 1
                     If (c >= newCols) Or (r >= newRows) Then
-                        '*** Dispose no longer seems to work on these controls ***
                         Me.Controls.Remove(Me.m_aUnits(c, r))
+                        Me.m_aUnits(c, r).Dispose()
                     End If
                 Next
             Next

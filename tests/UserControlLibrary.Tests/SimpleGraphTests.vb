@@ -30,11 +30,15 @@ Public Class SimpleGraphTests
         Dim form As New Form
         form.Controls.Add(g)
         form.Show()
-        ' A refused series leaves the graph as it was, and the next one is drawn.
-        ReportError.SetErrorReporter(Sub(n, src, desc) Return)
+        ' A refused series leaves the graph as it was, and the next one is drawn. A flat series
+        ' plots without an error.
+        Dim errors As New List(Of String)
+        ReportError.SetErrorReporter(Sub(n, src, desc) errors.Add(src))
         Assert.Equal(-1, g.AddSeries(Nothing))
-        ReportError.SetErrorReporter(Nothing)
         Assert.Equal(0, g.SeriesCount)
+        g.RemoveSeries(g.AddSeries({New PointF(0, 5), New PointF(10, 5)}))
+        ReportError.SetErrorReporter(Nothing)
+        Assert.Equal({"SimpleGraph.AddSeries"}, errors)
         g.SeriesLineColor(g.AddSeries({New PointF(0, 0), New PointF(10, 100), New PointF(20, 1)})) = Color.Red
         Assert.False(g.ShowPlotLogY)
         g.ShowPlotLogY = True
