@@ -11,7 +11,8 @@ Public Module ErrorReport
 
     Sub ReportErr(ByVal errNum As Integer, ByVal src As String, ByVal errDesc As String)
         ' The static flag stops recursion. If adding to ErrorLog reports an error itself, the
-        ' nested call can still show its message but does not log again.
+        ' nested call can still show its message but does not log again. An error in the add
+        ' itself still clears the flag.
         Static bLoggingError As Boolean
         On Error GoTo L0
 
@@ -23,6 +24,7 @@ Public Module ErrorReport
         If Not bLoggingError Then
             bLoggingError = True
 
+            On Error Resume Next
             ErrorLog.Add(CStr(errNum), src, errDesc)
 
             bLoggingError = False
@@ -45,6 +47,7 @@ L0:
             bLoggingException = True
 
             ' Exceptions carry no numeric code, so "0" fills the error-number column.
+            On Error Resume Next
             ErrorLog.Add({"0", src, ex.Message})
 
             bLoggingException = False

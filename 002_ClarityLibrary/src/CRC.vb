@@ -8,7 +8,7 @@ Public Module CRC
     ''' </summary>
     Public Function CCITT_CRC16(ByVal aData() As UInt16) As UInt16
         Dim b, nData As Byte
-        Dim wCurrentWord As UInt32
+        Dim wCurrentWord As Integer
         Dim wCrcAccumulator As UInt16
 
         wCrcAccumulator = &HFFFF ' /* Initial value for accumulator */

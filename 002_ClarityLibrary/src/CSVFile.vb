@@ -1098,8 +1098,8 @@ ErrorHandler:
             'The first string is the index key (for example, the display ID of the sequence.)
             Dim nLine As Integer
 
-            For nLine = 0 To m_Lines.LineCount
-                If m_Lines.LineAt(nLine).items(0) = lineItems(0) Then
+            For nLine = 0 To m_Lines.LineCount - 1
+                If m_Lines.LineAt(nLine).ItemCount > 0 AndAlso m_Lines.LineAt(nLine).items(0) = lineItems(0) Then
                     If m_Lines.Update(nLine, lineItems) Then
                         m_UpdatesPending = True
                         Return True
@@ -1129,9 +1129,9 @@ ErrorHandler:
                 Dim bMatch As Boolean = True
 
                 ' The given items must match the first items of a line, in order; the first
-                ' such line is returned.
+                ' such line is returned. A shorter line does not match.
                 For iKey = 0 To lineItems.Length - 1
-                    If m_Lines.LineAt(nLine).items(iKey) <> lineItems(iKey) Then
+                    If iKey >= m_Lines.LineAt(nLine).ItemCount OrElse m_Lines.LineAt(nLine).items(iKey) <> lineItems(iKey) Then
                         bMatch = False
                         Exit For
                     End If

@@ -13,6 +13,10 @@ Public Class Cast
     ''' </summary>
     Private Shared bufferPtr As IntPtr
     Private Shared bufferSize As Integer
+    ''' <summary>
+    ''' Held while a call uses the buffer, so calls on other threads wait their turn.
+    ''' </summary>
+    Private Shared ReadOnly bufferLock As New Object
 
     Private Shared Sub EnsureBuffer(ByVal cb As Integer)
         If (bufferPtr = IntPtr.Zero) Or (bufferSize < cb) Then
@@ -31,11 +35,13 @@ Public Class Cast
     ''' </summary>
     Public Shared Function ToInt(ByVal a() As Single, ByVal n As Integer) As Integer()
         If n > 0 AndAlso a.GetUpperBound(0) >= n - 1 Then
-            EnsureBuffer(Runtime.InteropServices.Marshal.SizeOf(System.Type.GetType("System.Single")) * n)
-            Dim b(n - 1) As Integer
-            Runtime.InteropServices.Marshal.Copy(a, 0, bufferPtr, n)
-            Runtime.InteropServices.Marshal.Copy(bufferPtr, b, 0, n)
-            Return b
+            SyncLock bufferLock
+                EnsureBuffer(Runtime.InteropServices.Marshal.SizeOf(System.Type.GetType("System.Single")) * n)
+                Dim b(n - 1) As Integer
+                Runtime.InteropServices.Marshal.Copy(a, 0, bufferPtr, n)
+                Runtime.InteropServices.Marshal.Copy(bufferPtr, b, 0, n)
+                Return b
+            End SyncLock
         Else
             Return Nothing
         End If
@@ -46,11 +52,13 @@ Public Class Cast
     ''' </summary>
     Public Shared Function ToSingle(ByVal a() As Integer, ByVal n As Integer) As Single()
         If n > 0 AndAlso a.GetUpperBound(0) >= n - 1 Then
-            EnsureBuffer(Runtime.InteropServices.Marshal.SizeOf(System.Type.GetType("System.Int32")) * n)
-            Dim b(n - 1) As Single
-            Runtime.InteropServices.Marshal.Copy(a, 0, bufferPtr, n)
-            Runtime.InteropServices.Marshal.Copy(bufferPtr, b, 0, n)
-            Return b
+            SyncLock bufferLock
+                EnsureBuffer(Runtime.InteropServices.Marshal.SizeOf(System.Type.GetType("System.Int32")) * n)
+                Dim b(n - 1) As Single
+                Runtime.InteropServices.Marshal.Copy(a, 0, bufferPtr, n)
+                Runtime.InteropServices.Marshal.Copy(bufferPtr, b, 0, n)
+                Return b
+            End SyncLock
         Else
             Return Nothing
         End If

@@ -200,10 +200,9 @@ done:
         If Me.DisplayConnectionIsOpen() Then
             Me.DisplayAddress = A1
             Const kQuadInc As Int32 = 4 * 256
-            ' IndexOf also matches a substring, so "BC" is taken as quad B and an empty ID as quad
-            ' A.
+            ' Only a single quad letter is taken; IndexOf alone would match "BC" or an empty ID.
             Dim s As String, nQuadIndex As Int32 = "ABCDEFGHIJKLMNOP".IndexOf(sQuadID)
-            If nQuadIndex >= 0 Then
+            If nQuadIndex >= 0 AndAlso sQuadID.Length = 1 Then
                 Dim nIndex As Int32 = nQuadIndex * kQuadInc
                 Dim ix As Int32
 
@@ -249,7 +248,7 @@ done:
             Me.DisplayAddress = A1
             Const kQuadInc As Int32 = 4 * 256
             Dim s As String, nQuadIndex As Int32 = "ABCDEFGHIJKLMNOP".IndexOf(sQuadID)
-            If nQuadIndex >= 0 Then
+            If nQuadIndex >= 0 AndAlso sQuadID.Length = 1 Then
                 Dim nIndex As Int32 = nQuadIndex * kQuadInc
                 Dim ix As Int32
 

@@ -114,11 +114,14 @@ Public Class Line
   ''' <summary>
   ''' ptOut must be an existing fPoint and is written only when True is returned. Near-equal
   ''' slopes mean parallel or identical lines, which return False. Example: y = x and y = -x + 4
-  ''' give denom -2 and the point (2, 2).
+  ''' give denom -2 and the point (2, 2). A vertical line meets the other at its own x.
   ''' </summary>
   Public Shared Function Intersect(ByVal ln1 As fLine2Pts, ByVal ln2 As fLine2Pts, ByVal ptOut As fPoint) As Boolean
     Dim denom As Double
     denom = (ln2.slope - ln1.slope)
+    If ln1.IsVertical And ln2.IsVertical Then Return False 'both vertical: parallel or collinear
+    If ln1.IsVertical Then ptOut.x = ln1.p1.x : ptOut.y = (ln2.slope * ptOut.x) + ln2.yint : Return True
+    If ln2.IsVertical Then ptOut.x = ln2.p1.x : ptOut.y = (ln1.slope * ptOut.x) + ln1.yint : Return True
     If MathSupport.NearZero(denom) Then Return False 'they don't intersect or are collinear
     ptOut.x = ((ln1.yint - ln2.yint) / denom)
     ptOut.y = (ln1.slope * ptOut.x) + ln1.yint
@@ -133,7 +136,7 @@ Public Class Line
     Dim ln As New fLine2Pts(x1, y1, x2, y2) 'create a construction line object
     Dim dx As Double, dy As Double
     dx = ln.run * percentFromX1Y1
-    dy = ln.slope * dx
+    dy = ln.rise * percentFromX1Y1
     ptOut.x = x1 + dx
     ptOut.y = y1 + dy
     Return True
@@ -315,7 +318,7 @@ GetFail:
       ' The level is sent unchecked, and the reply is discarded.
       On Error GoTo setfail
       'Set the backlight level, 0-254 or 255 for Auto
-      Send("BACKLIGHT.INTENSITY=" & iLevel.ToString)
+      Send("BACKLIGHT.LEVEL=" & iLevel.ToString)
 SetFail:
     End Set
   End Property

@@ -73,8 +73,8 @@ Public Enum TriStateResult
 End Enum
 
 ''' <summary>
-''' Members without a value count on from -1, so MX46 = 0 and MX55 = 2. MX55, MX55HDS and
-''' LX463DS all share the value 2, so converting 2 to a name cannot tell them apart.
+''' Members without a value count on from -1, so MX46 = 0 and MX55 = 2. Each panel type has a
+''' value of its own, 0 to 9.
 ''' </summary>
 Public Enum PanelType
 	Unknown = -1
@@ -82,13 +82,13 @@ Public Enum PanelType
 	LX46
 	MX55
 	HX60
-	MX55HDS = 2
+	MX55HDS = 4
 	MX46HDS = 5
 	LX46HDS = 6
 	LX55HDS = 7
 	LX553DS = 8
-	LX463DS = 2
-	Invalid = 9
+	LX463DS = 9
+	Invalid = 10
 End Enum
 
 Public Enum CalibrationType

@@ -28,7 +28,7 @@ Public Class EverestCCAResultsFile : Inherits CSVFile
 
         m_FileInfo = ds.GetFileInfo(sFilename)
         m_ProductType = sProductType
-        m_UnitSerialNumber = sProductType
+        m_UnitSerialNumber = sSerialNumber
 
     End Sub
 

@@ -752,9 +752,8 @@ L0:
 
     Public Sub SetDisplayTypeClarity()
 
-        ' Errors here are swallowed silently. The Zenrazo variant below reports them through
-        ' ErrorReport.
-        On Error GoTo exit_sub
+        ' Errors are reported through ErrorReport, as in the Zenrazo variant below.
+        On Error GoTo err_handler
 
         If Me.m_Display Is Nothing Then
             MakeClarityDisplay()
@@ -769,6 +768,9 @@ L0:
 
 exit_sub:
         Exit Sub
+
+err_handler:
+        ErrorReport.ReportErr(Err.Number, "LEDdisplay3021.SetDisplayTypeClarity", Err.Description)
     End Sub
 
     Public Sub SetDisplayTypeZenrazo()
@@ -976,6 +978,8 @@ err_handler:
         Me.Y_LSB = INVALID
         Me.Z_MSB = INVALID
         Me.Z_LSB = INVALID
+        Me.LEDgainMSB = INVALID
+        Me.LEDgainLSB = INVALID
 
         ' Averaging is turned on here, not just reset, so readings after a reset are averaged.
         Me.m_bAveraging = True

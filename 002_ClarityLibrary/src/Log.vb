@@ -77,7 +77,7 @@ L0:
 	Public Sub Warn(ByVal sMsg1 As String, Optional ByVal sMsg2 As String = "")
 		On Error GoTo L0
 		Dim sWarning As String = sMsg1
-		If sMsg2.Length > 0 Then sWarning &= vbCrLf & vbCrLf & sMsg2
+		If Not String.IsNullOrEmpty(sMsg2) Then sWarning &= vbCrLf & vbCrLf & sMsg2
 		MsgBox("WARNING: " & sWarning, MsgBoxStyle.Exclamation, "Application Version Warning")
 		Add({"WARNING:", sMsg1, sMsg2})
 
@@ -106,7 +106,7 @@ L0:
 			Dim i As Integer
 			For i = 0 To csv_Versions.LineCount - 1
 				Dim csv_Line As CSVLine = csv_Versions(i)
-				If csv_Line.ItemCount > 1 AndAlso _
+				If csv_Line.ItemCount > 2 AndAlso _
 				  csv_Line(0) = "Program Startup:" AndAlso _
 				  csv_Line(1) = My.Application.Info.ProductName Then
 

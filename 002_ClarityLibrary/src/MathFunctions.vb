@@ -219,6 +219,7 @@ L0:
 	Public Function RShiftLong(ByVal Value As Long, ByVal Shift As Integer) As Long
 
 		MakeOnBits()
+		If Shift = 0 Then Return Value
 
 		Dim HighBit As Long
 

@@ -60,7 +60,7 @@ Public Class SimpleTcpConnection
                     System.Threading.Thread.Sleep(50)
                     i += 50
                     If i >= _timeout Then
-                        _client = Nothing
+                        Close()
                         Return False
                     End If
                 Loop
@@ -74,9 +74,9 @@ Public Class SimpleTcpConnection
     End Function
     Public Sub Close()
         Try
-            ' With no client open this throws and the empty Catch absorbs it. Finally always
-            ' clears the state.
-            _client.GetStream().Close()
+            ' With no client this throws and the empty Catch absorbs it. A client that never
+            ' connected has no stream but is still closed. Finally always clears the state.
+            If _client.Connected Then _client.GetStream().Close()
             _client.Close()
         Catch
         Finally

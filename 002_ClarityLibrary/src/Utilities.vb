@@ -367,9 +367,9 @@ Trap: Return False
 
       ' Returns True only when the form was moved. It returns False when the form is already
       ' inside or an error occurs.
-      If (rc.Contains(f.DesktopLocation) = False) Then
+      If (rc.Contains(f.Location) = False) Then
          ptFormOffset.Offset(iBorderWidth, iBorderWidth)
-         f.DesktopLocation = ptFormOffset
+         f.Location = ptFormOffset
          Return True
       End If
 Trap: Return False

@@ -12,7 +12,7 @@ Public Class Wall
     '       I D entries are strings    e.g. "BL71"
     '       Adresses are subStrings of IDs     e.g. "71"
     ' ===========================================================================================================================
-    Protected m_IDs() As String ' A wall has a list of addresses (which is specifically formatted)
+    Protected m_IDs() As String = {} ' A wall has a list of addresses (which is specifically formatted)
     Protected m_Display As Display ' It also has a display
     Protected m_bConfirmedLEDwall As Boolean = False
     Protected m_bConfirmedMargay2wall As Boolean = False
@@ -234,7 +234,6 @@ Get_CloseErr:
         Get
             On Error GoTo FirstID_Err
 
-            ' If m_IDs has never been set, the handler returns "".
             If (m_IDs.Length > 0) Then
                 FirstID = m_IDs(0)
             Else

@@ -15,7 +15,7 @@ Public Class ClarityMatrixTests
         Assert.True(m.QueryIDs(Sub(c, r, id, ByRef cancel) seen.Add(id)))
         Assert.Equal({"A1", "A2", "B1", "B2"}, seen)
         Assert.Equal(4, m.ValidIDCount())
-        Assert.Equal(PanelType.LX55HDS, m.MatrixType)
+        Assert.Equal(PanelType.LX463DS, m.MatrixType)
         Assert.False(m.QueryIDs(Sub(c, r, id, ByRef cancel) cancel = (id = "A2")))
         m.PauseMasterPolling(-1)
         Assert.Equal("65535", m.Display.GetField("POLL.PAUSE"))

@@ -74,6 +74,8 @@ Public Class ClarityWallTests
         Assert.Equal("200", d.SetField("BACKLIGHT.INTENSITY", "200"))
         Assert.Equal("200", cubes.Clarity("01").Fields("BACKLIGHT.LEVEL"))
         Assert.Equal("200", d.GetField("backlight.intensity"))
+        CType(d, MosaicDisplay).BacklightIntensity = 120
+        Assert.Equal("120", d.GetField("backlight.intensity"))
         Assert.Equal("ERR", d.Send("NOSUCH?"))
     End Sub
 

@@ -74,6 +74,10 @@ Public Class CsvFileTests
         File.AppendAllText(fi.FullName, "05,five" & vbCrLf)
         csv.ForceRead()
         Assert.Equal(5, csv.LineCount)
+        ' A shorter line before the match does not end the search.
+        csv.Add("06")
+        csv.Add("06", "six")
+        Assert.Equal(6, csv.Find("06", "six"))
         Assert.Equal(fi.FullName, csv.FileInformation.FullName)
     End Sub
 End Class

@@ -23,7 +23,7 @@ Public Class Cubes
             warm.BeginConnect("127.0.0.1", 7090, Nothing, Nothing).AsyncWaitHandle.WaitOne(5000)
         End Using
         For Each c As Cube In Matrix.Cubes
-            c.Fields("1416") = "7"
+            c.Fields("1416") = "9"
         Next
     End Sub
 

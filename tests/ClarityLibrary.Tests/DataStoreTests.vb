@@ -44,8 +44,10 @@ Public Class DataStoreTests
             Assert.False(log.CheckApplicationVersion(versions))
             Assert.False(log.CheckApplicationVersion(Path.Combine(ds.DirectoryPath, "none.csv")))
             log.Warn("careful", "really")
-            Assert.Equal(3, boxes.Closed.Count)
+            log.Warn("bare", Nothing)
+            Assert.Equal(4, boxes.Closed.Count)
         End Using
+        Assert.Contains("WARNING:,bare", File.ReadAllText(log.FileInformation.FullName))
         Assert.Contains("WARNING:,careful,really", File.ReadAllText(log.FileInformation.FullName))
         Assert.Contains("WARNING:,This program version does NOT match expected version:,0.0.0.1", File.ReadAllText(log.FileInformation.FullName))
     End Sub

@@ -35,7 +35,7 @@ Public Class HelpersTests
         Dim f As New Form With {.StartPosition = FormStartPosition.Manual, .Location = New Drawing.Point(-5000, -5000)}
         f.Show()
         Assert.True(Utilities.EnsureFormInWorkingArea(f))
-        Assert.True(Screen.PrimaryScreen.WorkingArea.Contains(f.DesktopLocation))
+        Assert.True(Screen.PrimaryScreen.WorkingArea.Contains(f.Location))
         Assert.False(Utilities.EnsureFormInWorkingArea(f))
         f.Close()
     End Sub
@@ -72,7 +72,13 @@ Public Class HelpersTests
         Assert.Equal({&H3F800000}, Cast.ToInt(New Single() {1.0F}, 1))
         Assert.Equal(New Single() {1.0F}, Cast.ToSingle({&H3F800000}, 1))
         Assert.Null(Cast.ToSingle({1}, 2))
+        ' Conversions on two threads at once each get their own values back.
+        Dim wrong As Integer = 0
+        Threading.Tasks.Parallel.For(0, 20000, Sub(k) If Cast.ToSingle(Cast.ToInt(New Single() {k, k + 1}, 2), 2)(1) <> k + 1 Then Threading.Interlocked.Increment(wrong))
+        Assert.Equal(0, wrong)
         Assert.Equal(CUShort(&HA12B), CRC.CCITT_CRC16(New UShort() {&H3132, &H3334, &H3536, &H3738}))
+        Assert.Equal(CUShort(&HFFFF), CRC.CCITT_CRC16(New UShort() {}))
+        Assert.Equal(5L, MathFunctions.RShiftLong(5, 0))
         Assert.True(IP.ValidIPAddress("10.1.2.3"))
         Assert.False(IP.ValidIPAddress("10.1"))
         Assert.False(IP.ValidIPAddress(""))
@@ -151,10 +157,15 @@ Public Class HelpersTests
         Assert.Equal(1.0, p.x, 9)
         Assert.Equal(1.0, p.y, 9)
         Assert.False(Line.Intersect(New fLine2Pts(0, 0, 1, 1), New fLine2Pts(0, 1, 1, 2), p))
+        Assert.True(Line.Intersect(New fLine2Pts(3, 0, 3, 9), New fLine2Pts(0, 0, 2, 2), p))
+        Assert.Equal(3.0, p.y, 9)
+        Assert.False(Line.Intersect(New fLine2Pts(3, 0, 3, 9), New fLine2Pts(4, 0, 4, 1), p))
         Assert.True(New fLine2Pts(1, 0, 1, 5).IsVertical)
         Assert.Equal(-3.0, New fLinePtSlope(1, 1, 4).yint)
         Assert.True(Line.GetPoint(0, 0, 10, 20, 0.25, p))
         Assert.Equal(2.5, p.x)
+        Assert.Equal(5.0, p.y)
+        Assert.True(Line.GetPoint(1, 0, 1, 10, 0.5, p))
         Assert.Equal(5.0, p.y)
     End Sub
 End Class

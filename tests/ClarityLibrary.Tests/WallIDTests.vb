@@ -6,6 +6,7 @@ Public Class WallIDTests
     <Fact>
     Public Sub ClarityWallKeepsTheValidIDs()
         Dim w As New Wall
+        Assert.Empty(w.IDs)
         w.SetDisplayTypeClarity()
         w.SetIDsFromText("01, 02" & vbCrLf & "03")
         Assert.Equal("01,02,03", w.IDList)
