@@ -279,7 +279,7 @@ L0:
         s_TCP = New SimpleTcpConnection
         ' TCP always uses port 57.
         b = s_TCP.Open(strIPAddress, 57)
-        If Not b Then s_TCP.Close() : s_TCP = Nothing
+        If Not b Then s_TCP = Nothing
         Return b
 L0:
         ' If opening throws, the half-built connection is dropped so IsOpenTCP reads False again.

@@ -69,6 +69,7 @@ Public Class SimpleTcpConnection
             End If
         Catch ex As Exception
             ReportException("Unable to open " & ipAddr & ":" & port.ToString, ex)
+            Close()
         End Try
         Return _bConnected
     End Function
