@@ -24,7 +24,7 @@ Public Class MeasureProceedForm
     ''' KeyPreview is set, so these keys reach the form even while a button has focus; setting
     ''' DialogResult ends the modal dialog.
     ''' </summary>
-    Private Sub frmMeasureProceed_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+    Private Sub MeasureProceedForm_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         Select Case e.KeyCode
             Case Keys.PageDown, Keys.Next
                 e.Handled = True
@@ -39,7 +39,7 @@ Public Class MeasureProceedForm
     ''' <summary>
     ''' Focusing Proceed lets Enter or Space confirm.
     ''' </summary>
-    Private Sub frmMeasureProceed_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
+    Private Sub MeasureProceedForm_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
         btnProceed.Focus()
     End Sub
 End Class
