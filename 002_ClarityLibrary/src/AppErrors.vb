@@ -14,7 +14,7 @@ Public Module ErrorReport
         ' nested call can still show its message but does not log again. An error in the add
         ' itself still clears the flag.
         Static bLoggingError As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         If ShowMsgBox Then
             Dim msg As String = "ERROR: " & errNum & vbCrLf & "SRC: " & src & vbCrLf & "DESC: " & errDesc
@@ -30,13 +30,13 @@ Public Module ErrorReport
             bLoggingError = False
         End If
 Exit Sub
-L0:
+ErrorHandler:
     End Sub
 
     Sub ReportException(ByVal ex As Exception, ByVal src As String)
         ' Same re-entry guard as ReportErr, kept separately for exceptions.
         Static bLoggingException As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         If ShowMsgBox Then
             Dim msg As String = "ERROR: " & vbCrLf & "SRC: " & src & vbCrLf & "DESC: " & ex.Message
@@ -52,7 +52,7 @@ L0:
 
             bLoggingException = False
         End If
-L0:
+ErrorHandler:
     End Sub
 
 End Module

@@ -43,7 +43,7 @@ Public Class ClarityASCII
     ''' Nothing or any other length returns False.
     ''' </summary>
     Shared Function ValidCubeAddress(ByVal sAddr As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If Len(sAddr) = 2 Then
             If StrComp(sAddr, "--", vbTextCompare) = 0 Then Return True
             Dim sUp As String = sAddr.ToUpper         'letters must be uppercase
@@ -51,14 +51,14 @@ Public Class ClarityASCII
             Dim dh As Char = sUp.Chars(1)
             Return ValidCubeAddrChar(ch) AndAlso ValidCubeAddrChar(dh)
         End If
-L0:
+ErrorHandler:
         Return False
     End Function
 
     Private Shared Function ValidCubeAddrChar(ByVal ch As Char) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Return Char.IsLetterOrDigit(ch) OrElse ch = "*"c
-L0:
+ErrorHandler:
         Return False
     End Function
 
@@ -67,7 +67,7 @@ L0:
     ''' the default False.
     ''' </summary>
     Shared Function ValidPosition(ByVal sPos As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If StrComp(sPos, "UPPER.LEFT", vbTextCompare) = 0 Then Return True
         If StrComp(sPos, "UPPER.CENTER", vbTextCompare) = 0 Then Return True
         If StrComp(sPos, "UPPER.RIGHT", vbTextCompare) = 0 Then Return True
@@ -77,7 +77,7 @@ L0:
         If StrComp(sPos, "LOWER.LEFT", vbTextCompare) = 0 Then Return True
         If StrComp(sPos, "LOWER.CENTER", vbTextCompare) = 0 Then Return True
         If StrComp(sPos, "LOWER.RIGHT", vbTextCompare) = 0 Then Return True
-L0:
+ErrorHandler:
     End Function
 
     '''' EVENTS
@@ -143,17 +143,17 @@ L0:
 
     ReadOnly Property LastID() As String
         Get
-            On Error GoTo L0
+            On Error GoTo ErrorHandler
             Return s_LastID
-L0:
+ErrorHandler:
         End Get
     End Property
 
     ReadOnly Property LastSymbol() As String
         Get
-            On Error GoTo L0
+            On Error GoTo ErrorHandler
             Return s_LastSymbol
-L0:
+ErrorHandler:
         End Get
     End Property
 
@@ -175,13 +175,13 @@ L0:
 
     ReadOnly Property WallNetIP() As String
         Get
-            On Error GoTo L0
+            On Error GoTo ErrorHandler
             If IsOpenUDP Then
                 Return s_UDP.toAddr.ToString
             ElseIf IsOpenTCP Then
                 WallNetIP = s_TCP.IpAddr
             End If
-L0:
+ErrorHandler:
         End Get
     End Property
 
@@ -228,7 +228,7 @@ L0:
 
     '''' close whichever port is open
     Public Sub Close()
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' If the serial port is open, only it is closed. Otherwise both network links are torn
         ' down.
         If IsOpenRs232 Then
@@ -236,29 +236,29 @@ L0:
         Else
             CloseWallNet()
         End If
-L0:
+ErrorHandler:
     End Sub
 
     '''' close the serial port 
     Public Sub CloseSerialPort()
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         s_Port.Close()
         m_bHasReplied = False
-L0:
+ErrorHandler:
     End Sub
 
     '''' close any ethernet port 
     Public Sub CloseWallNet()
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If Not s_UDP Is Nothing Then s_UDP.Close() : s_UDP = Nothing
         If Not s_TCP Is Nothing Then s_TCP.Close() : s_TCP = Nothing
         m_bHasReplied = False
-L0:
+ErrorHandler:
     End Sub
 
     '''' open the communications port at rate iBaud, for syncing sender timing
     Public Function OpenSerialPort(ByVal iPort As Integer, ByVal iBaud As Integer) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' Closing first keeps only one transport active, which the Rs232/UDP/TCP checks in
         ' ReadReply and WriteLine rely on.
         If IsOpen Then Close() : Debug.Print("")
@@ -266,14 +266,14 @@ L0:
         s_Port.BaudRate = iBaud
         s_Port.Open()
         Return CBool(s_Port.IsOpen)
-L0:
+ErrorHandler:
         Return False
     End Function
 
     '''' open port to a Clarity over Ethernet
     Public Function OpenWallNetTCP(ByVal strIPAddress As String) As Boolean
         Dim b As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If IsOpen Then Close()
 
         s_TCP = New SimpleTcpConnection
@@ -281,22 +281,22 @@ L0:
         b = s_TCP.Open(strIPAddress, 57)
         If Not b Then s_TCP = Nothing
         Return b
-L0:
+ErrorHandler:
         ' If opening throws, the half-built connection is dropped so IsOpenTCP reads False again.
         If Not s_TCP Is Nothing Then s_TCP.Close() : s_TCP = Nothing
         Return False
     End Function
 
     Public Function OpenWallNetUDP(ByVal strIPAddress As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If IsOpen Then Close()
 
         s_UDP = New UDP_Helper
         ' No packet is sent here. Success only means the address parsed. An unparsable address
-        ' lands at L0 and returns False.
+        ' lands at ErrorHandler and returns False.
         s_UDP.toAddr = System.Net.IPAddress.Parse(strIPAddress)
         Return True
-L0:
+ErrorHandler:
         If Not s_UDP Is Nothing Then s_UDP.Close() : s_UDP = Nothing
         Return False
     End Function
@@ -323,15 +323,15 @@ L0:
     End Function
 
     Public Function SL_Send(ByVal sOpName As String, ByVal nSlot As Integer) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' E.g. slot 3, op "X", address "01" sends "SL 01 [3]X".
         Return XX_Send("SL", "[" & nSlot.ToString & "]" & sOpName)
-L0:
+ErrorHandler:
         Return ""
     End Function
 
     Public Function SL_Get(ByVal sOpName As String, Optional ByVal nSlot As Integer = 0, Optional ByVal nItem As Integer = 0, Optional ByRef sSymbol As String = Nothing) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim sTarget As String
         ' A slot above zero is prefixed in brackets, e.g. "[2]NAME".
@@ -347,7 +347,7 @@ L0:
             sSymbol = s_LastSymbol
         End If
         Return s
-L0:
+ErrorHandler:
         Return ""
     End Function
 
@@ -358,7 +358,7 @@ L0:
 
     '''' send a generic get
     Public Function XX_Get(ByVal sPrefix As String, ByVal sOpName As String, Optional ByVal sTarget As String = "") As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim sAddr As String
         ' A wildcard address would reach several units, so queries go to "--" instead.
         If InStr(m_Addr, "*") > 0 Then
@@ -374,13 +374,13 @@ L0:
 
         WriteLine(strWrite)
         Return ReadReply()
-L0:
+ErrorHandler:
         Return ""
     End Function
 
     '''' send a generic op
     Public Function XX_Send(ByVal sPrefix As String, ByVal sOpName As String, Optional ByVal sTarget As String = "", Optional ByVal sValue As String = "") As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' Sends use the stored address even when it contains "*". E.g. "OP 01 GAIN(2)=5".
         Dim sWrite As String = sPrefix & " " & m_Addr & " " & sOpName
         If Len(sTarget) > 0 Then sWrite = sWrite & "(" & sTarget & ")"
@@ -388,7 +388,7 @@ L0:
 
         WriteLine(sWrite)
         Return ReadReply()
-L0:
+ErrorHandler:
         Return ""
     End Function
 
@@ -497,7 +497,7 @@ L0:
     End Function
 
     Public Function ReplyIs(ByVal sReply As String, ByVal nValue As Integer, Optional ByVal sValue As String = "") As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' Empty input is False. A text match is tried first, then a numeric one. A non-numeric
         ' reply makes CInt throw, which returns False.
         If Len(sReply) > 0 Then
@@ -506,7 +506,7 @@ L0:
             End If
             Return CInt(sReply) = nValue
         End If
-L0:
+ErrorHandler:
     End Function
 
     Public Function ReplyIsNot(ByVal sReply As String, ByVal nValue As Integer, Optional ByVal sValue As String = "") As Boolean
@@ -516,7 +516,7 @@ L0:
 
     '''' send a generic str get
     Public Function ST_Get(ByVal sStrName As String) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim sAddr As String
         If InStr(m_Addr, "*") > 0 Then
             sAddr = "--"                             ' never query a wildcard
@@ -528,7 +528,7 @@ L0:
         WriteLine(sWrite)
         Return ReadReply()
 ' On error this returns Nothing, not "".
-L0:
+ErrorHandler:
     End Function
 
     Public Sub setAddress(ByVal newAddress As String)
@@ -538,7 +538,7 @@ L0:
 
     '''' send a generic str set
     Public Function ST_Set(ByVal sStrName As String, ByVal sString As String) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' exchange inner quotes for a ' chars
         Dim sTemp As String
         ' Double quotes become single quotes so the value stays one quoted token, e.g. say "hi" is
@@ -553,7 +553,7 @@ L0:
         Dim sWrite As String = "ST " & m_Addr & " " & sStrName & "=""" & sTemp & """"
         WriteLine(sWrite)
         Return ReadReply()
-L0:
+ErrorHandler:
     End Function
 
     '''' sleep a short time after write
@@ -582,7 +582,7 @@ L0:
 
     '''' write a command line string to serial port, with returnd and time delay
     Public Sub WriteLine(ByVal sStr As String)
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If IsOpen Then
             ' Clearing first means a failed UDP round trip leaves no stale reply for ReadReply.
             s_LastReply = ""        ' reset
@@ -625,7 +625,7 @@ L0:
             ' Raised after any transport sends. Nothing is raised when no link is open.
             RaiseEvent Wrote(sStr)
         End If
-L0:
+ErrorHandler:
     End Sub
 
     '''' HELPER CLASS FOR UDP I/O
@@ -687,13 +687,13 @@ L0:
         End Class
 
         Public Sub Close()
-            On Error GoTo L0
+            On Error GoTo ErrorHandler
             s_sock.Close()
-L0:
+ErrorHandler:
         End Sub
 
         Public Sub New()
-            On Error GoTo L0
+            On Error GoTo ErrorHandler
             nTimeoutMs = 1000
             toPort = 57
             ' Broadcast is enabled so toAddr may be a broadcast address.
@@ -702,7 +702,7 @@ L0:
             ' Bound to any local address on a system-chosen port, so replies come back to this
             ' socket.
             s_sock.Bind(epLocal)
-L0:
+ErrorHandler:
         End Sub
 
         Public Function RoundTrip(ByVal strSend As String, ByRef strRecv As String) As Boolean

@@ -88,10 +88,10 @@ Public Class ClarityDisplay
 
     Public Overrides ReadOnly Property LastID() As String
         Get
-            On Error GoTo L0
+            On Error GoTo ErrorHandler
             ' Any error reading the last ID leaves the result as Nothing.
             LastID = s_Clarity.LastID
-L0:
+ErrorHandler:
         End Get
     End Property
 
@@ -129,11 +129,11 @@ L0:
 
 
     Public Overrides Function OnAndWarmedUp(Optional ByVal nMinutesRequiredOn As Integer = 5) As Boolean
-        On Error GoTo L0
-        ' A non-numeric or missing reply makes CInt throw, which lands at L0 and reports not
+        On Error GoTo ErrorHandler
+        ' A non-numeric or missing reply makes CInt throw, which lands at ErrorHandler and reports not
         ' warmed up.
         If CInt(s_Clarity.OP_Get("lamp.on.minutes", "")) >= nMinutesRequiredOn Then Return True
-L0:
+ErrorHandler:
         Return False
     End Function
 
@@ -152,11 +152,11 @@ L0:
     End Function
 
     Public Overrides Function Ping() As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' Any non-empty PATTERN reply counts as alive. When the link is closed or the query
         ' throws, the result is False.
         If ConnectionIsOpen Then Return (s_Clarity.OP_Get("PATTERN", "").Length > 0)
-L0:
+ErrorHandler:
     End Function
 
     Public Overrides Sub SetCCAEnable(ByVal bEnable As Boolean)
@@ -199,7 +199,7 @@ L0:
 
     End Sub
     Public Overrides Function GetCCA(ByRef CCA() As Single, Optional ByVal WhichCCA As Integer = 1) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim sField As String = ""
         Dim i As Integer
         Dim vals() As Integer
@@ -228,7 +228,7 @@ L0:
             End If
         End If
         Return bRet
-L0:
+ErrorHandler:
         ErrorReport.ReportErr(Err.Number, "GetCCA", Err.Description)
         Return False
     End Function
@@ -336,7 +336,7 @@ L0:
     End Function
 
     Public Overrides Function DisableCCAandCSC(myWall As Wall) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' CCA is disabled first. If that fails, CSC is not touched and False is returned.
         If Not myWall.GlobalSetAndConfirm("CCA.ENABLE", "0", 3) Then
             Return False
@@ -345,44 +345,44 @@ L0:
             Return False
         End If
         Return True
-L0:   ' some global command failed
+ErrorHandler:   ' some global command failed
         Return False
     End Function
 
     Public Overrides Function EnableCCA(myWall As Wall) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Return myWall.GlobalSetAndConfirm("CCA.ENABLE", "1", 3)
-L0:   ' some global command failed
+ErrorHandler:   ' some global command failed
         Return False
     End Function
 
     Public Overrides Function DisableCSC(myWall As Wall) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If Not myWall.GlobalSetAndConfirm("CSC.ENABLE", "0", 3) Then
             Return False
         End If
         Return True
-L0:   ' some global command failed
+ErrorHandler:   ' some global command failed
         Return False
     End Function
 
     Public Overrides Function EnableCSC(myWall As Wall) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If Not myWall.GlobalSetAndConfirm("CSC.ENABLE", "1", 3) Then
             Return False
         End If
         Return True
-L0:   ' some global command failed
+ErrorHandler:   ' some global command failed
         Return False
     End Function
 
     Public Overrides Sub EnableCCAandCSC(myWall As Wall)
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' Both results are ignored. CSC is attempted even if CCA failed, and nothing reports
         ' failure to the caller.
         myWall.GlobalSetAndConfirm("CCA.ENABLE", "1", 3)
         myWall.GlobalSetAndConfirm("CSC.ENABLE", "1", 3)
-L0:
+ErrorHandler:
     End Sub
 
 
@@ -395,7 +395,7 @@ L0:
     End Sub
 
     Public Overrides Function GetColorTarget(ByVal whichColor As eCOLORTARGET, ByRef aGainXY() As Single) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim vals() As UInt16 = ListGetWORD("COLOR.TARGET", ColorTarget2String(whichColor))
         ' At least three values are required. A shorter or missing list returns False and leaves
         ' aGainXY unchanged.
@@ -409,10 +409,10 @@ L0:
             aGainXY = dvals
             Return True
         End If
-L0:
+ErrorHandler:
     End Function
     Public Overrides Function SetColorTarget(ByVal whichColor As eCOLORTARGET, ByVal aGainXY() As Single) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If aGainXY IsNot Nothing Then
             If aGainXY.Length >= 3 Then
                 Dim dvals(aGainXY.GetUpperBound(0)) As UInt16
@@ -426,11 +426,11 @@ L0:
                 End If
             End If
         End If
-L0:
+ErrorHandler:
     End Function
 
     Public Overrides Function GetColorOffset(ByVal whichColor As eCOLORTARGET, ByRef aGainXY() As Single) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim vals() As Short = ListGetInt16("COLOR.OFFSET", ColorTarget2String(whichColor))
         If vals IsNot Nothing AndAlso vals.Length >= 3 Then
             Dim dvals(vals.GetUpperBound(0)) As Single
@@ -447,11 +447,11 @@ L0:
             Return True
         End If
         Exit Function
-L0:
+ErrorHandler:
         ErrorReport.ReportErr(Err.Number, "GetColorOffset", Err.Description)
     End Function
     Public Overrides Function SetColorOffset(ByVal whichColor As eCOLORTARGET, ByVal aGainXY() As Single) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If aGainXY IsNot Nothing Then
             If aGainXY.Length >= 3 Then
                 Dim vals(aGainXY.GetUpperBound(0)) As Short
@@ -471,7 +471,7 @@ L0:
             End If
         End If
         Return False
-L0:
+ErrorHandler:
         ErrorReport.ReportErr(Err.Number, "SetColorOffset", Err.Description)
     End Function
 
@@ -485,7 +485,7 @@ L0:
     End Function
 
     Public Overrides Function GetCalData(ByRef CalMatrices As CalMatrixSet) As CalibrationType
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim ThisCalType As CalibrationType = CalibrationType.Unknown
         Dim S As String = ""
         Dim i As Integer
@@ -531,13 +531,13 @@ L0:
         End If
         s_CalibrationType = ThisCalType
         Return ThisCalType
-L0:
+ErrorHandler:
         ErrorReport.ReportErr(Err.Number, "ClarityDisplay.GetCalData", Err.Description)
         Return Nothing
     End Function
 
     Public Overrides Function SaveCalData(ByVal CalMatrices As CalMatrixSet) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' Any Exit Function below therefore returns False.
         SaveCalData = False
         If s_Clarity.IsOpen Then
@@ -573,7 +573,7 @@ L0:
             End If
         End If
         Exit Function
-L0:
+ErrorHandler:
         ErrorReport.ReportErr(Err.Number, "ClarityDisplay.SaveCalData", Err.Description)
     End Function
 
@@ -595,7 +595,7 @@ L0:
 
 
     Public Overrides Function CSBMeasureBegin(Optional ByVal colorBits As Integer = 1, Optional ByVal bDontActuate As Boolean = False) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         CSBMeasureBegin = False
         If s_Clarity.IsOpen Then
             Send("CSB.MEASURE.COLORS = " & colorBits)
@@ -603,20 +603,20 @@ L0:
             Send("CSB.MEASURE.BEGIN" & IIf(bDontActuate, "(1)", ""))
             Return True
         End If
-L0:
+ErrorHandler:
     End Function
     Public Overrides Function CSBMeasureCancel() As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         CSBMeasureCancel = False
         If s_Clarity.IsOpen Then
             Send("CSB.MEASURE.CANCEL")
             Return True
         End If
-L0:
+ErrorHandler:
     End Function
 
     Public Overrides Function CSBMeasureGetResultFreqArray(ByRef FreqCounts() As Integer, Optional ByVal colorBits As Integer = 0) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         CSBMeasureGetResultFreqArray = False
         If s_Clarity.IsOpen Then
             Dim sR As String
@@ -637,12 +637,12 @@ L0:
             End If
             Exit Function
         End If
-L0:
+ErrorHandler:
     End Function
 
 
     Public Overrides Function CSBMeasureGetOneResultFreq(ByRef Freqs As ColorSpace.TypeFrequency) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim freqCounts() As Integer = Nothing
         ' Exactly four counts are required (upper bound 3). colorBits 0 sends no argument with the
         ' result query.
@@ -654,11 +654,11 @@ L0:
             Return True
         End If
         Exit Function
-L0:
+ErrorHandler:
     End Function
 
     Public Overrides Function CSBMeasureFreq(ByRef Freqs As ColorSpace.TypeFrequency, Optional ByVal bDontActuate As Boolean = False) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         CSBMeasureFreq = False
         If CSBMeasureBegin(1, bDontActuate) Then
             ' There is a fixed 4 s wait before polling, and polling can add up to about 8 s more,
@@ -666,18 +666,18 @@ L0:
             Thread.Sleep(4000)
             CSBMeasureFreq = CSBMeasureGetOneResultFreq(Freqs)
         End If
-L0:
+ErrorHandler:
     End Function
 
     Public Overrides Function MeasureCSBColors(ByVal IsRefColorMeas As Boolean, ByVal Colorlist() As ePatterns, ByVal WhichColorIndices() As Integer) As ColorSpace.FullYxySet
         Return MeasureCSBColorSet(Colorlist, WhichColorIndices)
     End Function
     Public Overrides Function GetCSBFirmwareRevision() As Integer
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim iRev As Integer = -1
         ' Returns -1 when the field cannot be read or parsed.
         iRev = GetFieldAsInteger("1336", -1)
-L0:
+ErrorHandler:
         Return iRev
     End Function
 
@@ -736,12 +736,12 @@ L0:
         Return s_Clarity.OP_Send(sFieldName, "", sFieldValue)
     End Function
     Public Overrides Function IsValidFieldValue(ByVal sFieldValue As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' Nothing, "", "NAK" and "ERR" are all treated as invalid.
         If sFieldValue IsNot Nothing AndAlso Not sFieldValue = "NAK" And Not sFieldValue = "ERR" Then
             Return sFieldValue.Length > 0
         End If
-L0:
+ErrorHandler:
     End Function
 
     Public Overrides Function ListGet(ByVal sList As String, Optional ByVal sTarget As String = "") As String
@@ -777,7 +777,7 @@ L0:
     ''' from the display but one of the fields in the list is invalid: This also means that there is probably
     ''' a programming error in this routine).</returns>
     Public Overrides Function BulkGet(ByVal ParamArray fields() As String) As String()
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If s_Clarity.IsOpen Then
             ' An empty or odd-length list throws, but On Error catches it, so the caller receives
             ' Nothing rather than an exception.
@@ -795,7 +795,7 @@ L0:
             Next
             Return list
         End If
-L0:
+ErrorHandler:
     End Function
 
     ''' <summary>
@@ -805,7 +805,7 @@ L0:
     ''' stated with certainty because no responses to sent commands are examined.</returns>
     Public Overrides Function BulkSet(ByVal ParamArray fieldsAndValues() As String) As Boolean
         Dim sResponse As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If s_Clarity.IsOpen Then
             ' Needs complete field/target/value triplets. As in BulkGet, the thrown exception is
             ' caught, and the result is False.
@@ -827,7 +827,7 @@ L0:
             sResponse = ListSet("BULK.OP.SET", "", list)
             Return (sResponse <> "NAK" And sResponse <> "ERR")
         End If
-L0:
+ErrorHandler:
     End Function
 
     ''' <summary>
@@ -842,7 +842,7 @@ L0:
     ''' to "0", the global variable gainR, gainG, and gainB values, respectively.</example></param>
     ''' <returns>True if the field/value pairs were confirmed, false otherwise</returns>
     Public Overrides Function BulkConfirm(ByVal ParamArray fieldsAndValues() As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If s_Clarity.IsOpen Then
             ' With Address "**", confirmation is not attempted and False is returned.
             If Address = "**" Then
@@ -887,11 +887,11 @@ L0:
             ' Fields that already matched count as confirmed without being written.
             Return (nConfirmErrs = 0)
         End If
-L0:
+ErrorHandler:
     End Function
 
     Public Overrides Function i2cRead(ByVal wDevID As UInt16, ByVal nBytes As Integer) As Byte()
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If nBytes > 0 Then
             ' The read request is "{1,0xHI,0xLO,0xN}". For wDevID &H1234 and 16 bytes this gives
             ' "{1,0x12,0x34,0x10}".
@@ -920,11 +920,11 @@ L0:
             End If
 
         End If
-L0:
+ErrorHandler:
     End Function
 
     Public Overrides Function i2cWrite(ByVal wDevID As UInt16, ByVal nBytes As Integer, ByVal abData() As Byte) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If nBytes > 0 Then
             ' The write request is "{0,0xHI,0xLO,data...}". abData must hold at least nBytes
             ' elements.
@@ -954,7 +954,7 @@ L0:
             End If
 
         End If
-L0:
+ErrorHandler:
     End Function
 
 #End Region
@@ -962,56 +962,56 @@ L0:
 #Region "SLOT COMMAND GROUP: "
 
     Public Function GetMaxSlotCount() As Integer
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' A value of zero or less, or a failed query, falls through to the default below.
         Dim nSlotCount As Integer = GetFieldAsInteger("SLOT.COUNT", -1)
         If nSlotCount > 0 Then
             Return nSlotCount
         End If
-L0:
+ErrorHandler:
         ' early clarity devices don't support SLOT.COUNT field. 40 is a defensive default value.
         Return 40
     End Function
 
     Public Function GetSlotField(ByVal iSlot As Integer, ByVal sField As String) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Return s_Clarity.SL_Get(sField, iSlot, 0, Nothing)
-L0:
+ErrorHandler:
         Return ""
     End Function
     Public Function SendSlotCmd(ByVal iSlot As Integer, ByVal sCmd As String) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Return s_Clarity.SL_Send(sCmd, iSlot)
-L0:
+ErrorHandler:
         Return ""
     End Function
     Public Function DeleteSlot(ByVal iSlot As Integer) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Return s_Clarity.OP_Send("SLOT.DELETE", iSlot.ToString(), "")
-L0:
+ErrorHandler:
         Return ""
     End Function
 
     Public Function GetSlotItemCount() As Integer
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' Queried with slot 0 and item 0. A non-numeric reply throws and yields 0.
         Return Convert.ToInt32(s_Clarity.SL_Get("ITEM.COUNT", 0, 0, Nothing))
-L0:
+ErrorHandler:
         Return 0
     End Function
 
     Public Function GetSlotItem(ByVal iSlot As Integer, ByVal iItem As Integer, ByRef symbol As String, ByRef value As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         value = s_Clarity.SL_Get("ITEM", iSlot, iItem, symbol)
         ' Both the value and the symbol must be non-empty to count as a valid item.
         Return (value <> "" And symbol <> "")
-L0:
+ErrorHandler:
     End Function
     Public Function SetSlotItem(ByVal sSlotAndItem As String, ByVal sValue As String) As String
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' sSlotAndItem is passed through unchanged as the SL target.
         Return s_Clarity.XX_Send("SL", sSlotAndItem, "", sValue)
-L0:
+ErrorHandler:
         Return ""
     End Function
 
@@ -1020,7 +1020,7 @@ L0:
 #Region "Clarity2 Display Profile"
 
     Public Overrides Function GetDisplayProfile(ByRef sValue As String) As eDISPLAYPROFILE
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         sValue = GetField("DISPLAY.PROFILE")
         If IsValidFieldValue(sValue) Then
             ' The caller's string is upper-cased in place before matching, so it sees the
@@ -1049,27 +1049,27 @@ L0:
 
         End If
 ' An invalid field value ("NAK", "ERR" or empty) also ends here.
-L0:
+ErrorHandler:
         ' if any error analyzing the raw value returned by the display
         Return eDISPLAYPROFILE.INVALID_PROFILE
     End Function
 
     Public Overrides Function SetDisplayProfile(ByVal profile As eDISPLAYPROFILE) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' The profile is sent as its numeric enum code, not as the name read back by
         ' GetDisplayProfile.
         Dim sResponse As String = SetField("DISPLAY.PROFILE", CInt(profile).ToString())
         Return IsValidFieldValue(sResponse)
-L0:
+ErrorHandler:
     End Function
 
     Public Overrides Function DisplayProfileAction(ByVal action As eDISPLAYPROFILEACTION) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' The action is sent as its numeric enum code. Success means only that the reply was not
         ' empty, "NAK" or "ERR".
         Dim sResponse As String = SetField("DISPLAY.PROFILE.ACTION", CInt(action).ToString())
         Return IsValidFieldValue(sResponse)
-L0:
+ErrorHandler:
     End Function
 #End Region
 

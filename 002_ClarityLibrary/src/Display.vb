@@ -278,7 +278,7 @@ Public MustInherit Class Display
         Optional ByVal overrideMatrices As CalMatrixSet = Nothing, _
         Optional ByVal bDontActuate As Boolean = False) As Boolean
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         Dim cms As New CalMatrixSet
 
@@ -315,7 +315,7 @@ Public MustInherit Class Display
         End If
 
 ' Reached both when the frequency measurement fails and on any runtime error.
-L0:
+ErrorHandler:
         Return False
     End Function
 
@@ -420,13 +420,13 @@ L0:
     ''' CInt accepts decimal text and rounds it, so "3.7" gives 4.
     ''' </summary>
     Public Overridable Function GetFieldAsInteger(ByVal sFieldName As String, Optional ByVal iDefaultValue As Integer = -1) As Integer
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim sValue As String = GetField(sFieldName)
         If (Not sValue Is Nothing) AndAlso sValue.Length > 0 Then
             Return CInt(sValue)
         End If
 
-L0:
+ErrorHandler:
         Return iDefaultValue
     End Function
     Public MustOverride ReadOnly Property IsTypeMosaic() As Boolean
@@ -444,12 +444,12 @@ L0:
     ''' without reading back.
     ''' </summary>
     Public Overridable Function BulkSetAndConfirm(ByVal ParamArray fieldsAndValues As String()) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If BulkSet(fieldsAndValues) Then
             Return BulkConfirm(fieldsAndValues)
         End If
 
-L0:
+ErrorHandler:
         Return False
     End Function
     Public MustOverride Function BulkConfirm(ByVal ParamArray fieldsAndValues As String()) As Boolean
@@ -460,7 +460,7 @@ L0:
     ''' negative value still reads once. Returns True only when a read matches.
     ''' </summary>
     Public Overridable Function ConfirmField(ByVal sFieldName As String, ByVal sFieldValue As String, Optional ByVal nRetries As Integer = 3) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If nRetries > 10 Then nRetries = 10
         Do
             Dim readValue As String = GetField(sFieldName)
@@ -473,7 +473,7 @@ L0:
             nRetries = nRetries - 1
         Loop While nRetries >= 0
 
-L0:
+ErrorHandler:
         Return False
     End Function
 
@@ -482,11 +482,11 @@ L0:
     ''' </summary>
     Public ReadOnly Property IsLEDproduct() As Answer
         Get
-            On Error GoTo L0
+            On Error GoTo ErrorHandler
             If ConnectionIsOpen() Then
                 Return IIf(GetProductType() = ePRODUCTTYPE.pdEVEREST, Answer.YES, Answer.NO)
             End If
-L0:
+ErrorHandler:
             Return Answer.UNKNOWN
         End Get
     End Property
@@ -505,21 +505,21 @@ L0:
     ''' </summary>
     Public Overridable Function ListSetWORD(ByVal sListName As String, ByVal wData() As UInt16, Optional ByVal sTarget As String = "") As String
         'Do not parse-out leading zeros
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim sValue As String = ClarityList.FormatHexWORD(wData, 4)
         Return ListSet(sListName, sTarget, sValue)
 
-L0:
+ErrorHandler:
         Return Nothing
     End Function
     ''' <summary>
     ''' Returns Nothing when the read or the parse raises an error.
     ''' </summary>
     Public Overridable Function ListGetWORD(ByVal sListName As String, Optional ByVal sTarget As String = "") As UInt16()
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Return ClarityList.ParseWORDs(ListGet(sListName, sTarget))
 
-L0:
+ErrorHandler:
         Return Nothing
     End Function
 
@@ -528,21 +528,21 @@ L0:
     ''' </summary>
     Public Overridable Function ListSetInt16(ByVal sListName As String, ByVal wData() As Int16, Optional ByVal sTarget As String = "") As String
         'Do not parse-out leading zeros
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim sValue As String = ClarityList.FormatHexInt16(wData, 4)
         Return ListSet(sListName, sTarget, sValue)
 
-L0:
+ErrorHandler:
         Return Nothing
     End Function
     ''' <summary>
     ''' Returns Nothing when the read or the parse raises an error.
     ''' </summary>
     Public Overridable Function ListGetInt16(ByVal sListName As String, Optional ByVal sTarget As String = "") As Int16()
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Return ClarityList.ParseInt16s(ListGet(sListName, sTarget))
 
-L0:
+ErrorHandler:
         Return Nothing
     End Function
 

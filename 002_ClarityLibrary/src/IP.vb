@@ -6,7 +6,7 @@ Public Class IP
     ''' accepts but rewrites are rejected. Nothing or empty input returns False.
     ''' </summary>
     Public Shared Function ValidIPAddress(ByVal testIPAddr As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         If testIPAddr.Length > 0 Then
             'This function will throw exception if invalid
             'if no exception occurs we are OK
@@ -16,7 +16,7 @@ Public Class IP
             End If
         End If
 
-L0:     'Exception ...oops parsing failed
+ErrorHandler:     'Exception ...oops parsing failed
         Return False
     End Function
 

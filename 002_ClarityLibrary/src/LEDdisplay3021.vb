@@ -718,9 +718,9 @@ Public Class LEDdisplay3021
     ''' <summary>Low-level byte I/O, should be overridden in Display type.</summary>
     Public Overrides Function i2cWrite(ByVal wDevID As UInt16, ByVal nBytes As Integer, ByVal abData() As Byte) As Boolean
 
-        ' Any exception from the inner write or the copy drops to L0. The call then returns
+        ' Any exception from the inner write or the copy drops to ErrorHandler. The call then returns
         ' False with LastI2CwriteLen set to zero.
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         If Me.m_Display.i2cWrite(wDevID, nBytes, abData) Then
             ' LastI2CwriteLen and LastI2CwriteBytes are set only after a write that returned
@@ -733,7 +733,7 @@ Public Class LEDdisplay3021
             Return True
         End If
 
-L0:
+ErrorHandler:
         ' If it returns an error the set the LastI2CwriteLen to zero.
         Me.LastI2CwriteLen = 0
         Return False
@@ -2653,13 +2653,13 @@ err_handler:
     Public Sub LogMark(ByVal sMark As String)
 
         ' Logging errors are ignored so that a logging fault never interrupts device I/O.
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         If Me.Log IsNot Nothing Then
             Me.Log.RecordMark(sMark)
         End If
 
-L0:
+ErrorHandler:
         Exit Sub
     End Sub
 

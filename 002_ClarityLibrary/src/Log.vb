@@ -43,7 +43,7 @@ Public Class Log
 	''' silently.
 	''' </summary>
 	Public Sub LogApplicationInfo()
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 
 		' Write a record that specifies the name and version of this program (e.g. "F0GUI, 1.7.3")
 		Add({"Program Startup:", My.Application.Info.ProductName, My.Application.Info.Version.ToString})
@@ -60,7 +60,7 @@ Public Class Log
 
 		Add({"Locale:", Application.CurrentCulture.Name, Application.CurrentCulture.EnglishName	})
 
-L0:
+ErrorHandler:
 	End Sub
 
 
@@ -75,13 +75,13 @@ L0:
 	''' empty string (they can specify Nothing for no second line).</param>
 	''' <remarks></remarks>
 	Public Sub Warn(ByVal sMsg1 As String, Optional ByVal sMsg2 As String = "")
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 		Dim sWarning As String = sMsg1
 		If Not String.IsNullOrEmpty(sMsg2) Then sWarning &= vbCrLf & vbCrLf & sMsg2
 		MsgBox("WARNING: " & sWarning, MsgBoxStyle.Exclamation, "Application Version Warning")
 		Add({"WARNING:", sMsg1, sMsg2})
 
-L0:
+ErrorHandler:
 	End Sub
 
 	''' <summary>
@@ -89,7 +89,7 @@ L0:
 	''' version. Otherwise it warns and returns False. The scan stops at the first matching version.
 	''' </summary>
 	Public Function CheckApplicationVersion(ByVal sVersionsCsvPath As String) As Boolean
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 		Dim fi As New System.IO.FileInfo(sVersionsCsvPath)
 		If Not fi.Exists Then
 			Warn("Unable to locate version information file:", fi.FullName)
@@ -136,7 +136,7 @@ L0:
 		Return False
 
 ' Reached only on an error; the normal path has already returned.
-L0:
+ErrorHandler:
 		ReportErr(Err.Number, "Log.CheckApplicationVersion", Err.Description)
 		Return False
 	End Function
@@ -147,7 +147,7 @@ L0:
 	''' was.
 	''' </summary>
 	Private Sub MergeFileRecords()
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 		If m_FileInfo Is Nothing Then Exit Sub
 		Dim sr As StreamReader
 
@@ -174,7 +174,7 @@ L0:
 		m_Lines = csvArray
 
 		Exit Sub
-L0:
+ErrorHandler:
 		If Not sr Is Nothing Then sr.Close()
 		ReportErr(Err.Number, "Log.MergeFileRecords", Err.Description)
 	End Sub

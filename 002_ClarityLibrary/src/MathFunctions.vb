@@ -119,7 +119,7 @@ Public Module MathFunctions
 	''' returns 0.
 	''' </summary>
 	Public Function Average(ByVal A1 As System.Array) As Double
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 		Dim dTot As Double
 		Dim x, UB, LB, i As Integer
 		With A1
@@ -137,14 +137,14 @@ Public Module MathFunctions
 			Next x
 		End With
 		Average = dTot / i
-L0:
+ErrorHandler:
 	End Function
 
 	''' <summary>
 	''' An empty array raises an error on the first GetValue, and the function returns 0.
 	''' </summary>
 	Public Function Max(ByVal A1 As System.Array) As Double
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 		Dim x, UB, LB, i As Integer
 		Dim dMax As Double
 		With A1
@@ -162,14 +162,14 @@ L0:
 		End With
 		Max = dMax
 
-L0:
+ErrorHandler:
 	End Function
 
 	''' <summary>
 	''' An empty array raises an error on the first GetValue, and the function returns 0.
 	''' </summary>
 	Public Function Min(ByVal A1 As System.Array) As Double
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 		Dim x, UB, LB, i As Integer
 		Dim dMin As Double
 		With A1
@@ -187,11 +187,11 @@ L0:
 		End With
 		Min = dMin
 
-L0:
+ErrorHandler:
 	End Function
 
 	Public Function Abs(ByVal A1 As Double) As Double
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 		If A1 < 0 Then
 			A1 = -A1
 		Else
@@ -199,7 +199,7 @@ L0:
 		End If
 
 		Return A1
-L0:
+ErrorHandler:
 	End Function
 
 	' Shifts long left, while preserving high bit  30 March 1999
