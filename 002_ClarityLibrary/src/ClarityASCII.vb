@@ -265,7 +265,7 @@ ErrorHandler:
         s_Port.Port = iPort
         s_Port.BaudRate = iBaud
         s_Port.Open()
-        Return CBool(s_Port.IsOpen)
+        Return s_Port.IsOpen
 ErrorHandler:
         Return False
     End Function
@@ -407,7 +407,7 @@ ErrorHandler:
                     s_LastReply = ""
                 ElseIf IsOpenTCP Then
                     ' TCP here always waits 50 ms, not the Timeout property.
-                    sResult = s_TCP.ReadStringASCII(50)
+                    sResult = s_TCP.ReadStringASCII(MIN_TIMEOUT_MS)
                 End If
 
                 '   watch for has ever responded
@@ -565,7 +565,7 @@ ErrorHandler:
         Dim uSecs As Integer = s_Port.uSecsPerChar * nCharsWritten  ' compute bits' time
         Dim nMs As Integer = CInt(2 * uSecs / 1000)                 ' add 1 bit buffer at each end
         Dim nDelay As Integer = CInt(IIf(nMs > m_nDelayMs, nMs, m_nDelayMs))
-        If nDelay < 50 Then nDelay = 50
+        If nDelay < MIN_DELAY_MS Then nDelay = MIN_DELAY_MS
         System.Threading.Thread.Sleep(nDelay)
     End Sub
 

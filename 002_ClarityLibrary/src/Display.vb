@@ -1172,9 +1172,9 @@ Public Class WallMeasurement
     Return True
   End Function
   Public Function GetColors(ByVal CubeID As String) As ColorSpace.FullYxySet
-    Dim id As Object = If(m_MeasurementCollection.Contains(CubeID), m_MeasurementCollection.Item(CubeID), Nothing)
-    If id Is Nothing Then Return Nothing
-    Return CType(id, FullYxySet)
+    Dim colorSet As Object = If(m_MeasurementCollection.Contains(CubeID), m_MeasurementCollection.Item(CubeID), Nothing)
+    If colorSet Is Nothing Then Return Nothing
+    Return CType(colorSet, FullYxySet)
   End Function
 End Class
 
@@ -1436,7 +1436,7 @@ Public Class MatrixDisplay
 
   Public Overrides ReadOnly Property DefaultAddress() As String
     Get
-      Return "A1"
+      Return A1
     End Get
   End Property
 

@@ -1008,10 +1008,10 @@ err_handler:
         If nOffset > 0 Then
             Dim abDLP(nBytes - 1) As Byte
             Array.Copy(abData, nOffset, abDLP, 0, nBytes)
-            Return i2cWrite(&H214, nBytes, abDLP)
+            Return i2cWrite(dtDLP, nBytes, abDLP)
 
         Else
-            Return i2cWrite(&H214, nBytes, abData)
+            Return i2cWrite(dtDLP, nBytes, abData)
         End If
 
 err_handler:
@@ -1035,9 +1035,9 @@ err_handler:
 
             Me.LogMark("GetCCAdesired")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 8
-                Dim ab() As Byte = i2cRead(&H214, nBytes)
+                Dim ab() As Byte = i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     ' CCA(i) and the output strings are updated only when the command was
@@ -1137,13 +1137,13 @@ err_handler:
                 NewCCA(7) = MathFunctions.MSB(yFixed15)
                 NewCCA(8) = MathFunctions.LSB(yFixed15)
 
-                If Me.i2cWrite(&H214, NewCCA.Length, NewCCA) Then
+                If Me.i2cWrite(dtDLP, NewCCA.Length, NewCCA) Then
                     ' With bQuick, the status reply is not read. SystemStatus is not refreshed
                     ' and a command error goes unnoticed.
                     If bQuick Then Return True
 
                     Dim nBytes As Integer = 2
-                    Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                    Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                     If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                         Return UpdateSystemStatus(ab(0), ab(1))
@@ -1181,9 +1181,9 @@ err_handler:
 
             Me.LogMark("GetCCAoffset")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 8
-                Dim ab() As Byte = i2cRead(&H214, nBytes)
+                Dim ab() As Byte = i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     If UpdateSystemStatus(ab(0), ab(1)) Then
@@ -1280,9 +1280,9 @@ err_handler:
                 NewCCA(7) = MathFunctions.MSBsigned(yFixed15)
                 NewCCA(8) = MathFunctions.LSBsigned(yFixed15)
 
-                If Me.i2cWrite(&H214, NewCCA.Length, NewCCA) Then
+                If Me.i2cWrite(dtDLP, NewCCA.Length, NewCCA) Then
                     Dim nBytes As Integer = 2
-                    Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                    Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                     If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                         Return UpdateSystemStatus(ab(0), ab(1))
@@ -1318,9 +1318,9 @@ err_handler:
 
             Me.LogMark("SetCCAfunction")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 2
-                Dim ab() As Byte = i2cRead(&H214, nBytes)
+                Dim ab() As Byte = i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Return UpdateSystemStatus(ab(0), ab(1))
@@ -1420,7 +1420,7 @@ err_handler:
 
         If Not Me.ConnectionIsOpen Then Return False
 
-        Dim ab() As Byte = Me.i2cRead(&H214, 2)
+        Dim ab() As Byte = Me.i2cRead(dtDLP, 2)
 
         If (ab Is Nothing) Then Return False
         If (ab.Length <> 2) Then Return False
@@ -1453,8 +1453,8 @@ err_handler:
 
             Me.LogMark("GetDSPstatus")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
-                Dim ab() As Byte = i2cRead(&H214, 5)
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
+                Dim ab() As Byte = i2cRead(dtDLP, 5)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = 5) Then
                     ' The three DSP status bytes follow the usual two system-status bytes and
@@ -1483,9 +1483,9 @@ err_handler:
 
             Me.LogMark("Get DAC")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 4
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     ' The reading is stored even when cmderr is set. Callers should use the
@@ -1512,9 +1512,9 @@ err_handler:
 
             Me.LogMark("Get LED Temps")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 4
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Dim bStatus As Boolean = Me.UpdateSystemStatus(ab(0), ab(1))
@@ -1541,9 +1541,9 @@ err_handler:
 
             Me.LogMark("GetDACSetting")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 4
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     bStatus = Me.UpdateSystemStatus(ab(0), ab(1))
@@ -1575,9 +1575,9 @@ err_handler:
 
             Me.LogMark("SetDACOverride")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 2
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Return Me.UpdateSystemStatus(ab(0), ab(1))
@@ -1596,9 +1596,9 @@ err_handler:
 
             Me.LogMark("GetInternalSensorDuration")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 6
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Dim bStatus As Boolean = Me.UpdateSystemStatus(ab(0), ab(1))
@@ -1629,9 +1629,9 @@ err_handler:
 
             Me.LogMark("SetInternalSensorDuration")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 2
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Return Me.UpdateSystemStatus(ab(0), ab(1))
@@ -1650,9 +1650,9 @@ err_handler:
 
             Me.LogMark("GetLEDGain")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 4
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Dim bStatus As Boolean = Me.UpdateSystemStatus(ab(0), ab(1))
@@ -1681,9 +1681,9 @@ err_handler:
 
             Me.LogMark("SetLEDGain")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 2
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Return Me.UpdateSystemStatus(ab(0), ab(1))
@@ -1792,9 +1792,9 @@ err_handler:
 
             Me.LogMark("Get sequence duty cycles (desired)")
 
-            If Me.i2cWrite(&H214, abReqD.Length, abReqD) Then
+            If Me.i2cWrite(dtDLP, abReqD.Length, abReqD) Then
                 Dim nBytesD As Integer = 8
-                Dim abD() As Byte = i2cRead(&H214, nBytesD)
+                Dim abD() As Byte = i2cRead(dtDLP, nBytesD)
 
                 If (abD IsNot Nothing) AndAlso (abD.Length = nBytesD) Then
                     DesiredStatus = Me.UpdateSystemStatus(abD(0), abD(1))
@@ -1815,9 +1815,9 @@ err_handler:
 
             Me.LogMark("Get sequence duty cycles (actual)")
 
-            If Me.i2cWrite(&H214, abReqD.Length, abReqD) Then
+            If Me.i2cWrite(dtDLP, abReqD.Length, abReqD) Then
                 Dim nBytesA As Integer = 8
-                Dim abA() As Byte = i2cRead(&H214, nBytesA)
+                Dim abA() As Byte = i2cRead(dtDLP, nBytesA)
 
                 If (abA IsNot Nothing) AndAlso (abA.Length = nBytesA) Then
                     ActualStatus = Me.UpdateSystemStatus(abA(0), abA(1))
@@ -1850,9 +1850,9 @@ err_handler:
 
             Me.LogMark("Request X,Y,Z")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 8
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Dim bStatus As Boolean
@@ -1892,9 +1892,9 @@ err_handler:
 
             Me.LogMark("GetInternalMeasuredColor")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 8
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Dim bStatus As Boolean
@@ -2024,9 +2024,9 @@ err_handler:
 
             Me.LogMark("SetExternalMeasuredColor")
 
-            If Me.i2cWrite(&H214, abSetSetPoint.Length, abSetSetPoint) Then
+            If Me.i2cWrite(dtDLP, abSetSetPoint.Length, abSetSetPoint) Then
                 Dim nBytes As Integer = 2
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Return Me.UpdateSystemStatus(ab(0), ab(1))
@@ -2059,9 +2059,9 @@ err_handler:
 
             Me.LogMark("SetInternalMeasuredColor")
 
-            If Me.i2cWrite(&H214, abSetSetPoint.Length, abSetSetPoint) Then
+            If Me.i2cWrite(dtDLP, abSetSetPoint.Length, abSetSetPoint) Then
                 Dim nBytes As Integer = 2
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Return Me.UpdateSystemStatus(ab(0), ab(1))
@@ -2090,9 +2090,9 @@ err_handler:
 
             Me.LogMark("ReadEEPROMdata")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 6
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     ' The four data bytes are handed back before the status check, so they are
@@ -2121,7 +2121,7 @@ err_handler:
 
             Me.LogMark("SetEEPROMrecording")
 
-            If Me.i2cWrite(&H214, ab.Length, ab) Then
+            If Me.i2cWrite(dtDLP, ab.Length, ab) Then
                 ' The status is refreshed but not checked. Callers must test
                 ' SystemStatus(SysStat.cmderr) themselves to see whether the command was
                 ' rejected.
@@ -2192,10 +2192,10 @@ err_handler:
             abReq(1) = &HA8
 
             Me.LogMark("GetDSPSoftwareVersion")
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 ' The reply is two status bytes followed by major, minor and patch.
                 Dim nBytes As Integer = 5
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Dim bStatus As Boolean = Me.UpdateSystemStatus(ab(0), ab(1))
@@ -2220,11 +2220,11 @@ err_handler:
 
             Me.LogMark("GetARMSoftwareVersions")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 ' The reply is two status bytes followed by three four-byte groups: ARM, API
                 ' and OEM.
                 Dim nBytes As Integer = 14
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Dim bStatus As Boolean = Me.UpdateSystemStatus(ab(0), ab(1))
@@ -2260,9 +2260,9 @@ err_handler:
 
             Me.LogMark("GetBrilliantColorLook")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 3
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Dim bStatus As Boolean = Me.UpdateSystemStatus(ab(0), ab(1))
@@ -2289,7 +2289,7 @@ err_handler:
 
             Me.LogMark("SetBrilliantColorLook")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Me.ReadSystemStatus()
                 Return True
             End If
@@ -2310,7 +2310,7 @@ err_handler:
 
             Me.LogMark("UndocumentedToggleReset")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Me.ReadSystemStatus()
                 Return True
             End If
@@ -2328,7 +2328,7 @@ err_handler:
 
             Me.LogMark("LockCalibration")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Me.ReadSystemStatus()
                 Return True
             End If
@@ -2346,12 +2346,12 @@ err_handler:
             Me.LogMark("UnlockCalibration")
 
             ' The &HA5 write must come first and succeed. Only then is the &H5A write sent.
-            If Me.i2cWrite(&H214, 2, abReq) Then
+            If Me.i2cWrite(dtDLP, 2, abReq) Then
                 ' This reuses the same two-byte buffer, with only the second byte changed for
                 ' the next step.
                 abReq(1) = &H5A
 
-                If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+                If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                     ' The status read after the sequence is what updates CalUnlocked. The True
                     ' returned here only means both writes were accepted.
                     Me.ReadSystemStatus()
@@ -2376,9 +2376,9 @@ err_handler:
 
             Me.LogMark("SetCalibrationMode")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 2
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (Not ab Is Nothing) AndAlso (ab.Length = nBytes) Then
                     Return Me.UpdateSystemStatus(ab(0), ab(1))
@@ -2408,9 +2408,9 @@ err_handler:
 
             Me.LogMark("GetProjectionMode")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 3
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (ab IsNot Nothing) AndAlso (ab.Length = nBytes) Then
                     Dim bStatus As Boolean = Me.UpdateSystemStatus(ab(0), ab(1))
@@ -2442,7 +2442,7 @@ err_handler:
 
             Me.LogMark("SetFlip")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Me.ReadSystemStatus()
                 Return True
             End If
@@ -2463,7 +2463,7 @@ err_handler:
 
             Me.LogMark("SetProjectionMode")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Me.ReadSystemStatus()
                 Return True
             End If
@@ -2501,7 +2501,7 @@ err_handler:
 
             Me.LogMark("SetPattern")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Return True
             End If
 
@@ -2525,7 +2525,7 @@ err_handler:
 
             Me.LogMark("SetForeColor")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Return True
             End If
         End If
@@ -2611,9 +2611,9 @@ err_handler:
 
             Me.LogMark("SetWhiteProcessingMode")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Dim nBytes As Integer = 2
-                Dim ab() As Byte = Me.i2cRead(&H214, nBytes)
+                Dim ab() As Byte = Me.i2cRead(dtDLP, nBytes)
 
                 If (Not ab Is Nothing) AndAlso (ab.Length = nBytes) Then
                     Return Me.UpdateSystemStatus(ab(0), ab(1))
@@ -2639,7 +2639,7 @@ err_handler:
 
             Me.LogMark("Set Dynamic Black")
 
-            If Me.i2cWrite(&H214, abReq.Length, abReq) Then
+            If Me.i2cWrite(dtDLP, abReq.Length, abReq) Then
                 Return True
             End If
         End If

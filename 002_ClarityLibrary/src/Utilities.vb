@@ -143,10 +143,8 @@ Trap: Return vbNullString
       Dim last As Integer = s.Length - 1
       ' Any other shape skips this block and falls through to Trap, returning False.
       If ((s.Chars(0) = CChar("1")) And (s.Chars(last) = CChar("1"))) Then
-         Dim i As Integer = 1
-         Dim d As Integer = last - 1
-         s_LocaleThousandsSeparator = CChar(s.Chars(i))
-         s_LocaleDecimalSeparator = CChar(s.Chars(d))
+         s_LocaleThousandsSeparator = s.Chars(1)
+         s_LocaleDecimalSeparator = s.Chars(last - 1)
          ' Identical symbols cannot be told apart, so both are cleared and the separators stay
          ' uninitialized.
          If (s_LocaleThousandsSeparator = s_LocaleDecimalSeparator) Then

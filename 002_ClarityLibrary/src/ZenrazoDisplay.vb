@@ -1341,13 +1341,13 @@ Err_Handler:
 	Shared s_Link() As String = New String() {"", "/cpu/1/prj_status_main", "/cpu/1/sensor_color_status", "19", ""}
 	Shared s_DevAddr() As Byte = New Byte() {0, &H34, 0, &H1A, 0}
 	''' <summary>
-	''' Only device ID &amp;H214 is mapped, with the target chosen by IsExtensityUIH. Every
+	''' Only device ID dtDLP (&amp;H214) is mapped, with the target chosen by IsExtensityUIH. Every
 	''' other ID gives NONE, which is below INVALID, so the guards in i2cRead and i2cWrite let
 	''' it through with an empty link and address 0.
 	''' </summary>
 	Private Function i2cDevIDtoLink(ByVal wDevID As UInt16) As i2cLink
 		Select Case wDevID
-			Case &H214
+			Case dtDLP
 				If Me.IsExtensityUIH Then
 					Return i2cLink.ENGINE_X
 				Else

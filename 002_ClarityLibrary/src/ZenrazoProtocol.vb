@@ -27,10 +27,10 @@ Public Class ZenrazoProtocol
             parsed.Word = sWord.Trim()
             ' "a,b,c" is the shortest possible route.
             If sItem.Length >= 5 Then
-               Dim k As Object = sItem.IndexOf(",")
-               Dim m As Object = sItem.IndexOf(",", (k + 1))
+               Dim k As Integer = sItem.IndexOf(",")
+               Dim m As Integer = sItem.IndexOf(",", (k + 1))
                If (k > 0) And (m > k) Then
-                  Dim n As Object = sItem.IndexOf(",", (m + 1))
+                  Dim n As Integer = sItem.IndexOf(",", (m + 1))
                   Dim sNode As String
                   Dim sSlot As String
                   Dim sIndex As String
