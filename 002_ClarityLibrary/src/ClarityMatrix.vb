@@ -200,9 +200,9 @@ done:
         If Me.DisplayConnectionIsOpen() Then
             Me.DisplayAddress = A1
             Const kQuadInc As Int32 = 4 * 256
-            ' Only a single quad letter is taken; IndexOf alone would match "BC" or an empty ID.
-            Dim s As String, nQuadIndex As Int32 = "ABCDEFGHIJKLMNOP".IndexOf(sQuadID)
-            If nQuadIndex >= 0 AndAlso sQuadID.Length = 1 Then
+            ' IndexOf alone would also match "BC" or an empty ID, so the ID must be one quad letter.
+            Dim s As String, nQuadIndex As Int32 = MatrixDisplay.ValidQuadIDRange.IndexOf(sQuadID)
+            If nQuadIndex >= 0 AndAlso MatrixDisplay.ValidQuadID(sQuadID) Then
                 Dim nIndex As Int32 = nQuadIndex * kQuadInc
                 Dim ix As Int32
 
@@ -247,8 +247,8 @@ done:
         If Me.DisplayConnectionIsOpen() Then
             Me.DisplayAddress = A1
             Const kQuadInc As Int32 = 4 * 256
-            Dim s As String, nQuadIndex As Int32 = "ABCDEFGHIJKLMNOP".IndexOf(sQuadID)
-            If nQuadIndex >= 0 AndAlso sQuadID.Length = 1 Then
+            Dim s As String, nQuadIndex As Int32 = MatrixDisplay.ValidQuadIDRange.IndexOf(sQuadID)
+            If nQuadIndex >= 0 AndAlso MatrixDisplay.ValidQuadID(sQuadID) Then
                 Dim nIndex As Int32 = nQuadIndex * kQuadInc
                 Dim ix As Int32
 
